@@ -8,10 +8,10 @@ Imports System.Security.Policy
 Imports System.Threading
 Imports System.Windows.Forms
 Imports Microsoft.Win32
-Imports BlackLightning.TelroVik
-Imports BlackLightning.TelroVik.Configuration
-Imports BlackLightning.TelroVik.Net
-Imports BlackLightning.TelroVik.SimpleStacks
+Imports TelroVik
+Imports TelroVik.Configuration
+Imports TelroVik.Net
+Imports TelroVik.SimpleStacks
 Imports BlackLightning.PluginLib.LoginClients
 
 Namespace BlackLightning
@@ -83,6 +83,8 @@ Friend Class BlackLightning
   Private _GameCode As String = Nothing
   Private _CharCode As String = Nothing
   Private _FECode As String = Nothing
+  Private _LoginClient As LoginClient = Nothing
+  Private _LoginClientOptions As OptionSet = Nothing
 
   Public Declare Unicode Sub SetForegroundWindow Lib "user32.dll" (ByVal Hwnd As IntPtr)
   Public Declare Unicode Function WritePrivateProfileString Lib "kernel32.dll" (ByVal Section As String, ByVal Key As String, ByVal Value As String, ByVal Filename As String) As Boolean
@@ -346,6 +348,7 @@ Friend Class BlackLightning
       NewConnection.Blocking = True
       NewConnection.Connect(_SalFile.GameHost, _SalFile.GamePort)
 
+      _Dispatcher.FrontEnd.SalFile = _SalFile
       _Dispatcher.FrontEnd.Handshake(NewConnection, False)
       Dim GameServer As GameServer = Global.BlackLightning.GameServer.Create(_SalFile, NewConnection, False)
       _Dispatcher.Reconnect(GameServer)
@@ -546,6 +549,7 @@ Friend Class BlackLightning
         Dim Index As Integer = Args(0).IndexOf(".")
         If Index < 0 Then Throw New ArgumentException("Cannot find a login client because the first argument isn't an SAL file and doesn't contain a fully qualified login client name of the form 'PluginName.LoginClientName'.")
         Plugin = Args(0).Substring(0, Index)
+        [Type] = Args(0).Substring(Index + 1)
       End If
     End If
 
@@ -624,6 +628,11 @@ Friend Class BlackLightning
       LoginClientsOptionSet.AddOptionSet(LoginClientOptionSet)
     End If
     Try
+      ' The client's option messages act on its set, and changes to the set reach the client.
+      _LoginClient = LoginClient
+      _LoginClientOptions = LoginClientOptionSet
+      AddHandler LoginClientOptionSet.OptionValueChanged, AddressOf LoginClientOption_ValueChanged
+      LoginClient.HandleMessage(New PluginLib.LoadedMessage(PreferencesPath))
     Catch ex As LoadException
       LoginClientsOptionSet.RemoveOptionSet(LoginClientOptionSet.Name)
       Dim MBResult As DialogResult = MessageBox.Show("Black Lightning was unable to load the login client: " & PluginName & "." & ClientName & ControlChars.Lf & _
@@ -636,6 +645,16 @@ Friend Class BlackLightning
 
     ' Log the character in
     Dim SalFile As SalFile = LoginClient.Login(Args)
+    LoginClient.HandleMessage(New PluginLib.UnloadedMessage)
+    RemoveHandler LoginClientOptionSet.OptionValueChanged, AddressOf LoginClientOption_ValueChanged
+    ' The login information is kept for @reconnect.
+    If SalFile IsNot Nothing Then
+      _Username = TryCast(LoginClient.GetProperty(LoginClientProperty.Username), String)
+      _Password = TryCast(LoginClient.GetProperty(LoginClientProperty.Password), String)
+      _GameCode = TryCast(LoginClient.GetProperty(LoginClientProperty.GameCode), String)
+      _CharCode = TryCast(LoginClient.GetProperty(LoginClientProperty.CharCode), String)
+      _FECode = TryCast(LoginClient.GetProperty(LoginClientProperty.FECode), String)
+    End If
 
     ' Timers registered by the login client are removed once it finishes, so none fire after
     ' login.
@@ -683,7 +702,7 @@ Friend Class BlackLightning
     Return (TryCast(sal_com.GetValue(Nothing), String).ToLower = """" & Application.ExecutablePath.ToLower & """ %1")
   End Function 'AssociatedWithSAL
 
-  Private Sub MessageReceived(ByVal Sender As Object, ByVal e As PluginLib.SendMessageEventArgs)
+  Friend Sub MessageReceived(ByVal Sender As Object, ByVal e As PluginLib.SendMessageEventArgs)
     If TypeOf e.Message Is PluginLib.ShowOptionsMessage Then
       ShowLoginClientOptions()
     ElseIf TypeOf e.Message Is PluginLib.RegisterTimerMessage Then
@@ -694,8 +713,24 @@ Friend Class BlackLightning
     ElseIf TypeOf e.Message Is PluginLib.UnregisterTimerMessage Then
       Dim SM As PluginLib.UnregisterTimerMessage = TryCast(e.Message, PluginLib.UnregisterTimerMessage)
       Timekeeper.Timers.RemoveAll(AddressOf New Timer.IDMatches(TryCast(Sender, PluginLib.IMessageHandler), SM.ID).Check)
+    ElseIf TypeOf e.Message Is PluginLib.RegisterOptionMessage Then
+      Dim SM As PluginLib.RegisterOptionMessage = TryCast(e.Message, PluginLib.RegisterOptionMessage)
+      ' Login clients run before a character is known, so their values are the computer's and the user's.
+      _LoginClientOptions.GetOrCreateOption(SM.Name).Initialize(SM.GetInitializer(New Integer() {GlobalOptionValueIndex, UserOptionValueIndex}))
+    ElseIf TypeOf e.Message Is PluginLib.UnregisterOptionMessage Then
+      _LoginClientOptions.RemoveOption(TryCast(e.Message, PluginLib.UnregisterOptionMessage).Name)
+    ElseIf TypeOf e.Message Is PluginLib.ChangeOptionValueMessage Then
+      Dim SM As PluginLib.ChangeOptionValueMessage = TryCast(e.Message, PluginLib.ChangeOptionValueMessage)
+      Dim [Option] As [Option] = _LoginClientOptions.GetOption(SM.Name)
+      [Option].Value = SM.Value
+      [Option].ApplyNewValue()
     End If
   End Sub 'MessageReceived
+
+  Private Sub LoginClientOption_ValueChanged(ByVal Sender As Object, ByVal e As OptionValueChangedEventArgs)
+    Dim [Option] As [Option] = TryCast(Sender, [Option])
+    If e.ValueIndex = [Option].LowestValueIndex Then _LoginClient.HandleMessage(New PluginLib.OptionValueChangedMessage([Option].Name, e.OldValue, e.NewValue))
+  End Sub 'LoginClientOption_ValueChanged
 
   Private Sub LaunchFromSGE_ValueChanged(ByVal Sender As Object, ByVal e As OptionValueChangedEventArgs)
     AssociateWithSGE(CBool(e.NewValue))

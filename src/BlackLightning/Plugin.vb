@@ -445,7 +445,7 @@ Namespace BlackLightning
                 Me.HandleMessage(New ErrorMessage(Message, New InvalidOperationException("The category '" & OptionCategory & "' is reserved for internal use.")))
             Else
                 With _Options.GetOrCreateOption(Message.Name)
-                    .Initialize(Message.GetInitializer(2, 1, 0))
+                    .Initialize(Message.GetInitializer(New Integer() {2, 1, 0}))
                 End With
             End If
         End Sub

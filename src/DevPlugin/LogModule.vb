@@ -2,6 +2,9 @@ Imports BlackLightning.PluginLib
 Imports BlackLightning.PluginLib.Modules
 Imports BlackLightning.PluginLib.Modules.Packets
 
+<Assembly: BLVersion("1.0.0.0")>
+<Assembly: BLModule(GetType(DevPlugin.LogModule))>
+
 Namespace DevPlugin
 
 ''' <summary>

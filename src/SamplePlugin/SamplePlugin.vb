@@ -3,6 +3,12 @@ Imports BlackLightning.PluginLib.Modules
 
 Imports BlackLightning.PluginLib.Modules.Packets
 
+<Assembly: BLVersion("1.0.0.0")>
+<Assembly: BLPlugin(GetType(SamplePlugin.SamplePlugin))>
+<Assembly: BLModule(GetType(SamplePlugin.EchoModule))>
+<Assembly: BLModule(GetType(SamplePlugin.EchoModule2))>
+<Assembly: BLModule(GetType(SamplePlugin.Timers))>
+
 Namespace SamplePlugin
 Friend Class SamplePlugin
     Implements BlackLightning.PluginLib.Modules.IPlugin, BlackLightning.PluginLib.Modules.IPacketHandler, BlackLightning.PluginLib.IMessageHandler
@@ -61,11 +67,11 @@ Friend Class SamplePlugin
 
     Private Sub HandleMessage_Loaded(Message As LoadedMessage)
 
-        Dim CommandFilterOn As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "@echo-on")
+        Dim CommandFilterOn As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "echo-on")
         Dim OnMsg As RegisterPacketMessage = New RegisterPacketMessage(CommandFilterOn)
         RaiseEvent SendMessage(Me, New SendMessageEventArgs(OnMsg))
 
-        Dim CommandFilterOff As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "@echo-off")
+        Dim CommandFilterOff As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "echo-off")
         Dim OffMsg As RegisterPacketMessage = New RegisterPacketMessage(CommandFilterOff)
         RaiseEvent SendMessage(Me, New SendMessageEventArgs(OffMsg))
 
@@ -104,7 +110,7 @@ Friend Class SamplePlugin
 
         Dim CmdPacket As CommandPacket = TryCast(Packet, CommandPacket)
         ' Assumes every packet arriving here is a CommandPacket.
-        If (CmdPacket.Command = "@echo-on") Then
+        If (CmdPacket.Command = "echo-on") Then
 
             ' turn echo all on
 
@@ -123,7 +129,7 @@ Friend Class SamplePlugin
             ' The packet is suppressed so the command is not forwarded any further.
             CmdPacket.Suppress()
 
-        ElseIf (CmdPacket.Command = "@echo-off") Then
+        ElseIf (CmdPacket.Command = "echo-off") Then
 
             ' turn echo all off
 
@@ -201,7 +207,7 @@ Public Class EchoModule
 
     Private Sub HandleMessage_Loaded(Message As LoadedMessage)
 
-        Dim Filter As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "@echo")
+        Dim Filter As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "echo")
         Dim Msg As RegisterPacketMessage = New RegisterPacketMessage(Filter)
         RaiseEvent SendMessage(Me, New SendMessageEventArgs(Msg))
 
@@ -277,7 +283,7 @@ Public Class EchoModule2
 
     Private Sub HandleMessage_Loaded(Message As LoadedMessage)
 
-        Dim Filter As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "@echo")
+        Dim Filter As CommandPacketFilter = New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "echo")
         Me.RegisterPacket(Filter)
 
     End Sub

@@ -46,7 +46,7 @@ Public Class Timers
 
         ' Unlike the other modules, this filter names only the command, with no source or
         ' destination.
-        Me.RegisterPacket(New CommandPacketFilter("@timer"))
+        Me.RegisterPacket(New CommandPacketFilter("timer"))
 
     End Sub
 

@@ -1,9 +1,4 @@
 Namespace BlackLightning.PluginLib
-	''' <summary>Invoked when send a message</summary>
-	''' <param name="Sender">The message handler that invoked this event</param>
-	''' <param name="E">Information about the event (the message to send)</param>
-	Public Delegate Sub SendMessageEventHandler(ByVal Sender As MessageHandler, ByVal E As SendMessageEventArgs)
-
 	''' <summary>Provides events for sending messages</summary>
 	Public MustInherit Class MessageHandler
 		Implements IMessageHandler

@@ -1,12 +1,5 @@
 Imports BlackLightning.PluginLib.Modules
 
-Namespace BlackLightning.PluginLib
-	''' <summary>Invoked when send a packet</summary>
-	''' <param name="Sender">The packet handler that invoked this event</param>
-	''' <param name="E">Information about the event (the packet being sent)</param>
-	Public Delegate Sub SendPacketEventHandler(ByVal Sender As PacketHandler, ByVal E As SendPacketEventArgs)
-End Namespace
-
 Namespace BlackLightning.PluginLib.Modules
 	''' <summary>Provides events for sending packets to and receiving packets from the next packet handler or Blacklightning</summary>
 	Public MustInherit Class PacketHandler

@@ -117,8 +117,8 @@ Namespace TelroVik.Configuration
             Return Result
         End Function
 
-        Private Shared Function DerivesFrom(T As Type, DerivesFrom As Type) As Boolean
-            'Determines if type T is derived from the type DerivesFrom
+        Private Shared Function DerivesFrom(T As Type, BaseType As Type) As Boolean
+            'Determines if type T is derived from the type BaseType
 
             'Check for null
             If (T Is Nothing) Then
@@ -126,10 +126,10 @@ Namespace TelroVik.Configuration
                 Return True
             End If
 
-            'Check against every forebearer of type T to see if its base type is DerivesFrom
+            'Check against every forebearer of type T to see if its base type is BaseType
             While (T IsNot Nothing)
-                'If the base type is DerivesFrom, then T derives from DerivesFrom
-                If (T.BaseType Is DerivesFrom) Then
+                'If the base type is BaseType, then T derives from BaseType
+                If (T.BaseType Is BaseType) Then
                     'Done
                     Return True
                 End If
@@ -277,8 +277,8 @@ Namespace TelroVik.Configuration
             'Convert values back to string
             _DefaultValue = Converter.ConvertTo(_DefaultValue, GetType(String))
 
-            For Each Value In _PermanentValues
-                Me(Value.Key) = Converter.ConvertTo(Value.Value, GetType(String))
+            For Each PermanentValue In _PermanentValues
+                Me(PermanentValue.Key) = Converter.ConvertTo(PermanentValue.Value, GetType(String))
             Next
 
             'Apply values and disable initialized flag

@@ -11,7 +11,7 @@ Public Class XmlFile
         _RootTag = RootTag
     End Sub
     Public Sub New(Filename As String)
-        Dim xml As New XmlTextReader(New IO.StreamReader(Filename))
+        Dim xml As New XmlTextReader(New System.IO.StreamReader(Filename))
         ' With no resolver, the reader does not fetch external resources such as referenced DTDs.
         xml.XmlResolver = Nothing
         ' XmlTag's reader constructor consumes everything up to its matching end tag, so this loop
@@ -36,7 +36,7 @@ Public Class XmlFile
     Public Sub Save(Filename As String)
         ' RootTag must be set before saving. The file is overwritten and indented with one tab per
         ' level.
-        Dim xml As New XmlTextWriter(New IO.StreamWriter(Filename))
+        Dim xml As New XmlTextWriter(New System.IO.StreamWriter(Filename))
         xml.Formatting = System.Xml.Formatting.Indented
         xml.IndentChar = ControlChars.Tab
         xml.Indentation = 1

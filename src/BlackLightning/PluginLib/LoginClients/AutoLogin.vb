@@ -38,7 +38,7 @@ Namespace BlackLightning.PluginLib.LoginClients
         ''' Used to handle a message sent by the Black Lightning input loop or another module or plugin. Any module or plugin can supply its own input loop provided that the assembly is loaded as a module.
         ''' </summary>
         ''' <param name="Message">The message.</param>
-        Public Overrides Sub HandleMessage(ByVal Message As BlackLightning.PluginLib.Modules.Message)
+        Public Overrides Sub HandleMessage(ByVal Message As Message)
         End Sub
 
         ''' <summary>
@@ -158,11 +158,11 @@ Namespace BlackLightning.PluginLib.LoginClients
 
             SetStatus("Authenticating username: " & _Username & "...")
 
-            ' Only a SecurityException from authentication is caught and shown. Other exceptions
-            ' from these steps propagate out of the handler.
+            ' Only an AuthenticationException from authentication is caught and shown. Other
+            ' exceptions from these steps propagate out of the handler.
             Try
                 Authenticate(_Username, sEnc)
-            Catch ex As System.Security.SecurityException
+            Catch ex As System.Security.Authentication.AuthenticationException
                 SetStatus("Error: " & ex.Message)
                 Return
             End Try

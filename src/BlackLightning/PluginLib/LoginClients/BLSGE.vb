@@ -4,7 +4,7 @@ Imports BlackLightning.TinyLib
 
 Namespace BlackLightning.PluginLib.LoginClients
   Partial Friend Class BLSGE
-    Inherits BlackLightning.PluginLib.LoginClient
+    Inherits LoginClient
 
 
     ''' <summary>
@@ -794,8 +794,8 @@ Namespace BlackLightning.PluginLib.LoginClients
         ' With the box unchecked every game is listed. With it checked only Normal and Premium
         ' subscriptions are listed.
         If Not (Me.chbAllowedGames.Checked) OrElse _
-          game.Subscription = BlackLightning.TinyLib.Subscription.Normal OrElse _
-          game.Subscription = BlackLightning.TinyLib.Subscription.Premium _
+          game.Subscription = Subscription.Normal OrElse _
+          game.Subscription = Subscription.Premium _
         Then
           shouldSkip = False
         End If

@@ -4,25 +4,10 @@ Imports TelroVik.Net
 Imports System.ComponentModel
 Imports System.Security.Authentication
 
+<Assembly: BlackLightning.PluginLib.LoginClients.BLLoginClient(GetType(BlackLightning.PluginLib.LoginClients.BLSGE))>
+<Assembly: BlackLightning.PluginLib.LoginClients.BLLoginClient(GetType(BlackLightning.PluginLib.LoginClients.AutoLogin))>
+
 Namespace BlackLightning.PluginLib.LoginClients
-#Region "Enums"
-
-Public Enum GameType
-  Production
-  Development
-End Enum
-
-Public Enum Subscription
-  Normal
-  Premium
-  [New]
-  Expired
-  Trial
-  None
-End Enum
-
-#End Region ' Enums
-
 ''' <summary>
 ''' Defines a Login client module.
 ''' </summary>
@@ -79,7 +64,10 @@ Public MustInherit Class LoginClient
   Implements ILoginClient
   Implements IMessageHandler
 
-  Public Const LoginServerHost As String = "eaccess.play.net"
+  ''' <summary>
+  ''' The login server's host; the environment variable BLACKLIGHTNING_LOGIN_SERVER names another.
+  ''' </summary>
+  Public Shared ReadOnly LoginServerHost As String = If(Environment.GetEnvironmentVariable("BLACKLIGHTNING_LOGIN_SERVER"), "eaccess.play.net")
   Public Const LoginServerPort As Integer = 7900
 
   Public Const TermsURL As String = "http://www.play.net/playdotnet/simu_policy.asp"
@@ -117,6 +105,28 @@ Public MustInherit Class LoginClient
     _Connection.Blocking = True
     _Workers = New List(Of BackgroundWorker)
   End Sub
+
+  ''' <summary>
+  ''' Creates the login client named ClientName, by its LoginClientName or else its type name,
+  ''' from the BLLoginClient attributes of the program ("PluginLib") or of a loaded plugin.
+  ''' </summary>
+  Friend Shared Function Create(ByVal PluginName As String, ByVal ClientName As String, ByVal PluginManager As Global.BlackLightning.PluginManager) As LoginClient
+    Dim ClientAssembly As System.Reflection.Assembly
+    If PluginName = "PluginLib" Then
+      ClientAssembly = GetType(LoginClient).Assembly
+    ElseIf PluginManager IsNot Nothing AndAlso PluginManager.GetPlugin(PluginName) IsNot Nothing Then
+      ClientAssembly = System.Reflection.Assembly.LoadFrom(Global.BlackLightning.BlackLightning.ApplicationPath & PluginManager.GetPlugin(PluginName).Filename)
+    Else
+      Throw New LoadException("The plugin '" & PluginName & "' is not loaded.")
+    End If
+    For Each Attribute As BLLoginClientAttribute In ClientAssembly.GetCustomAttributes(GetType(BLLoginClientAttribute), False)
+      Dim Names As Object() = Attribute.Type.GetCustomAttributes(GetType(LoginClientNameAttribute), False)
+      If If(Names.Length = 0, Attribute.Type.Name, DirectCast(Names(0), LoginClientNameAttribute).Name) = ClientName Then
+        Return DirectCast(Activator.CreateInstance(Attribute.Type), LoginClient)
+      End If
+    Next
+    Throw New LoadException("The plugin '" & PluginName & "' has no login client named '" & ClientName & "'.")
+  End Function
 
 #End Region ' Constructors
 
@@ -670,7 +680,7 @@ Public MustInherit Class LoginClient
 
   Protected Function GetSalFile(ByVal CharacterCode As String, ByVal CharacterName As String, ByVal Client As FrontEnd) As SalFile
     Dim ClientStr As String
-    If Client = FrontEnd.Suks Then
+    If Client = FrontEnd.StormFront Then
       ClientStr = "STORM"
     Else
       ClientStr = "PLAY"

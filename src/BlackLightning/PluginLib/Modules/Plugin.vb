@@ -66,7 +66,7 @@ Namespace BlackLightning.PluginLib.Modules
     ''' </summary>
     <Serializable()> _
     Public Class PacketRegistrationMessage
-        Inherits Modules.Message
+        Inherits Message
 
         ''' <summary>
         ''' Set once in the constructor and exposed read-only, so a registration message always

@@ -1,0 +1,69 @@
+Imports System.IO
+Imports Xunit
+Imports BlackLightning
+Imports BlackLightning.PluginLib.LoginClients
+
+Public Class LoginTests
+    <Fact>
+    Public Sub StartShowsTheLoginWindow()
+        Dim Run As New Session()
+        Dim Window As BLSGE = WaitForForm(Of BLSGE)()
+        Assert.Equal("Enter your username and password.", TextOf(Window, "stbStatus"))
+        OnForm(Window, Sub() Window.Close())
+        Run.WaitForStop()
+    End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub BLSGELoginRelaysCommandsWithEitherFrontEnd(ByVal Wizard As Boolean)
+        Dim Run As New Session()
+        LogInWithBLSGE(WaitForForm(Of BLSGE)(), Wizard)
+        Dim FrontEnd As New FrontEndClient(Run, "Bob")
+        Assert.Equal(If(Wizard, PluginLib.FrontEnd.Wizard, PluginLib.FrontEnd.StormFront), Run.BL.SalFile.FrontEnd)
+        FrontEnd.Ask("look", "The game heard: look")
+        FrontEnd.Close()
+    End Sub
+
+    <Fact>
+    Public Sub WrongPasswordAndMissingGameShowTheirErrors()
+        Dim Run As New Session()
+        Dim Window As BLSGE = WaitForForm(Of BLSGE)()
+        EnterLogin(Window, "tester", "wrong")
+        Assert.Equal("Error: Invalid password for username: tester", TextOf(Window, "stbStatus"))
+        Assert.True(DirectCast(Window.Invoke(Function() Find(Of Panel)(Window, "pnlLogin").Visible), Boolean))
+        EnterLogin(Window, "tester", "secret")
+        SelectRow(Window, "lsvGames", "none")
+        Click(Window, "btnNext")
+        Assert.Equal("You must select a game to continue.", TextOf(Window, "stbStatus"))
+        OnForm(Window, Sub() Window.Close())
+        Run.WaitForStop()
+    End Sub
+
+    <Fact>
+    Public Sub AutoLoginLogsInFromTheCommandLine()
+        Dim Run As New Session("PluginLib.AutoLogin", "username=tester", "password=secret", "gamecode=DR", "charcode=DR002", "fecode=WIZ")
+        Dim FrontEnd As New FrontEndClient(Run, "Alice")
+        FrontEnd.Ask("look", "The game heard: look")
+        FrontEnd.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AutoLoginShowsAMissingField()
+        Dim Run As New Session("PluginLib.AutoLogin", "username=tester", "gamecode=DR", "charcode=DR002", "fecode=WIZ")
+        Dim Window As AutoLogin = WaitForForm(Of AutoLogin)()
+        WaitUntil(Function() TextOf(Window, "stbStatus") = "No password specified.", "the status line")
+        OnForm(Window, Sub() Window.Close())
+        Run.WaitForStop()
+    End Sub
+
+    <Fact>
+    Public Sub SalFileStartsTheFrontEndWithoutLogin()
+        Dim SalPath As String = Path.Combine(Scratch, "Dave.sal")
+        File.WriteAllText(SalPath, "GAME=STORM" & vbLf & "GAMECODE=DR" & vbLf & "GAMEHOST=localhost" & vbLf & "GAMEPORT=" & GameServer.Port & vbLf & "KEY=0123abcd" & vbLf)
+        Dim Run As New Session(SalPath)
+        Dim FrontEnd As New FrontEndClient(Run, "Dave")
+        FrontEnd.Ask("look", "The game heard: look")
+        FrontEnd.Close()
+    End Sub
+End Class
