@@ -13,7 +13,7 @@ Imports BlackLightning.PluginLib.LoginClients
 ''' </summary>
 Friend Module Harness
     Public ReadOnly Scratch As String = Path.Combine(Path.GetTempPath(), "bl-tests-" & Process.GetCurrentProcess().Id)
-    Public ReadOnly Output As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Output As String = AppDomain.CurrentDomain.BaseDirectory.TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
     Public ReadOnly GameServer As Stubs.GameServer
     Public ReadOnly LoginServer As Stubs.LoginServer
     ''' The program's list of running instances; one entry stays in it so that no test's Stop exits.
@@ -31,13 +31,15 @@ Friend Module Harness
         Environment.SetEnvironmentVariable("XDG_CONFIG_HOME", Path.Combine(Scratch, "config"))
         Environment.SetEnvironmentVariable("XDG_DESKTOP_DIR", Path.Combine(Scratch, "desktop"))
         Environment.SetEnvironmentVariable("BLACKLIGHTNING_LOGIN_SERVER", "localhost")
-        ' The test host is the executable here, so the program's folder is pointed at its files.
+        ' The test host is the executable here, so the program's folder, and the application base
+        ' that the plugins' AppDomains take, are pointed at the program's files.
         GetType(BlackLightning.BlackLightning).GetField("_ApplicationPath", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Output)
         File.Delete(Output & "BlackLightning.options")
         GameServer = New Stubs.GameServer(0)
         LoginServer = New Stubs.LoginServer(Path.Combine(Output, "logins.txt"), GameServer.Port)
         Instances = DirectCast(GetType(BlackLightning.BlackLightning).GetField("_Instances", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), List(Of BlackLightning.BlackLightning))
         Instances.Add(Nothing)
+        AddHandler AppDomain.CurrentDomain.UnhandledException, Sub(S, E) IO.File.AppendAllText("/tmp/dbg.log", E.ExceptionObject.ToString & vbLf)
     End Sub
 
     Private Sub CopyFolder(ByVal Source As String, ByVal Target As String)
@@ -99,6 +101,13 @@ Friend Module Harness
                      End Sub)
     End Sub
 
+    ''' Writes a session file for the character, pointing at the game server stand-in, and returns its path.
+    Public Function WriteSalFile(ByVal Character As String) As String
+        Dim SalPath As String = Path.Combine(Scratch, Character & ".sal")
+        File.WriteAllText(SalPath, "GAME=STORM" & vbLf & "GAMECODE=DR" & vbLf & "GAMEHOST=localhost" & vbLf & "GAMEPORT=" & GameServer.Port & vbLf & "KEY=0123abcd" & vbLf)
+        Return SalPath
+    End Function
+
     ''' Fills in BLSGE's first page and goes on to the game page.
     Public Sub EnterLogin(ByVal Window As BLSGE, ByVal Username As String, ByVal Password As String)
         OnForm(Window, Sub()
@@ -119,10 +128,15 @@ Friend Module Harness
     End Sub
 End Module
 
-''' <summary>One run of the program: BlackLightning.New with its options, then Run on a thread of its own.</summary>
+''' <summary>
+''' One run of the program: in this process, BlackLightning.New with its options and then Run on a
+''' thread of its own; or, where it loads plugins into AppDomains of their own, which take their
+''' files from the executable's folder, BlackLightning.exe in a process of its own.
+''' </summary>
 Friend Class Session
     Public ReadOnly BL As BlackLightning.BlackLightning
     Public ReadOnly Started As Date = Date.Now
+    Private _Process As Process
 
     ''' Plugins are looked up in the current folder, which holds the program's files.
     Shared Sub New()
@@ -153,9 +167,31 @@ Friend Class Session
         Me.New("/bin/true", Args)
     End Sub
 
+    Private Sub New(ByVal Process As Process)
+        _Process = Process
+    End Sub
+
+    ''' Starts BlackLightning.exe, whose computer options point the Launcher Path at a harmless program.
+    Public Shared Function Spawn(ByVal ParamArray Args As String()) As Session
+        ' The program runs one instance at a time: one that a failed test left running goes first.
+        If _Last IsNot Nothing AndAlso Not _Last.HasExited Then _Last.Kill()
+        File.WriteAllText(Output & "BlackLightning.options", "<options name=""Black Lightning""><option name=""Launcher Path"" value=""/bin/true"" /></options>")
+        Dim Info As New ProcessStartInfo("mono", """" & Output & "BlackLightning.exe"" " & String.Join(" ", Args))
+        Info.UseShellExecute = False
+        Info.WorkingDirectory = Output
+        _Last = Process.Start(Info)
+        Return New Session(_Last)
+    End Function
+
+    Private Shared _Last As Process
+
     ''' Waits until the program has stopped.
     Public Sub WaitForStop()
-        WaitUntil(Function() Not Instances.Contains(BL), "the program to stop")
+        If _Process IsNot Nothing Then
+            WaitUntil(Function() _Process.HasExited, "the program to stop")
+        Else
+            WaitUntil(Function() Not Instances.Contains(BL), "the program to stop")
+        End If
     End Sub
 End Class
 
@@ -220,7 +256,7 @@ Friend Class FrontEndClient
                           _Read = Index + Expected.Length
                           Return True
                       End SyncLock
-                  End Function, """" & Expected & """")
+                  End Function, """" & Expected & """" & " after: " & _Received.ToString(_Read, _Received.Length - _Read))
         Return Result
     End Function
 

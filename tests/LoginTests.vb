@@ -59,9 +59,7 @@ Public Class LoginTests
 
     <Fact>
     Public Sub SalFileStartsTheFrontEndWithoutLogin()
-        Dim SalPath As String = Path.Combine(Scratch, "Dave.sal")
-        File.WriteAllText(SalPath, "GAME=STORM" & vbLf & "GAMECODE=DR" & vbLf & "GAMEHOST=localhost" & vbLf & "GAMEPORT=" & GameServer.Port & vbLf & "KEY=0123abcd" & vbLf)
-        Dim Run As New Session(SalPath)
+        Dim Run As New Session(WriteSalFile("Dave"))
         Dim FrontEnd As New FrontEndClient(Run, "Dave")
         FrontEnd.Ask("look", "The game heard: look")
         FrontEnd.Close()
