@@ -61,16 +61,19 @@ Friend Module Harness
         End While
     End Sub
 
-    ''' Waits for a visible form of the given type and returns it.
+    Private ReadOnly Seen As New HashSet(Of Form)
+
+    ''' Waits for a visible form of the given type that no test has had yet, and returns it.
     Public Function WaitForForm(Of T As Form)() As T
         Dim Found As T = Nothing
         WaitUntil(Function()
                       Try
-                          Found = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(F) F.Visible)
+                          Found = Application.OpenForms.OfType(Of T).FirstOrDefault(Function(F) F.Visible AndAlso Not Seen.Contains(F))
                       Catch ex As InvalidOperationException
                       End Try
                       Return Found IsNot Nothing
                   End Function, GetType(T).Name)
+        Seen.Add(Found)
         Return Found
     End Function
 
