@@ -34,13 +34,18 @@ Friend Module Harness
         ' The test host is the executable here, so the program's folder, and the application base
         ' that the plugins' AppDomains take, are pointed at the program's files.
         GetType(BlackLightning.BlackLightning).GetField("_ApplicationPath", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, Output)
-        File.Delete(Output & "BlackLightning.options")
+        File.Delete(ComputerOptions)
         GameServer = New Stubs.GameServer(0)
         LoginServer = New Stubs.LoginServer(Path.Combine(Output, "logins.txt"), GameServer.Port)
         Instances = DirectCast(GetType(BlackLightning.BlackLightning).GetField("_Instances", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), List(Of BlackLightning.BlackLightning))
         Instances.Add(Nothing)
         AddHandler AppDomain.CurrentDomain.UnhandledException, Sub(S, E) IO.File.AppendAllText("/tmp/dbg.log", E.ExceptionObject.ToString & vbLf)
     End Sub
+
+    ''' The computer's options file of the program running in this process.
+    Public Function ComputerOptions() As String
+        Return Output & Path.GetFileNameWithoutExtension(BlackLightning.BlackLightning.ApplicationExecutable) & ".options"
+    End Function
 
     Private Sub CopyFolder(ByVal Source As String, ByVal Target As String)
         Directory.CreateDirectory(Target)

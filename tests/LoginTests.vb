@@ -58,6 +58,26 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub AMissingLauncherIsAskedForAndKept()
+        Dim Run As New Session("/nonexistent/Launcher.exe", New String() {WriteSalFile("Dave")})
+        Dim Question As Form = Nothing
+        WaitUntil(Function()
+                      Question = Application.OpenForms.OfType(Of Form).FirstOrDefault(Function(F) F.Visible AndAlso F.Text = "Load Error")
+                      Return Question IsNot Nothing
+                  End Function, "the question")
+        OnForm(Question, Sub() Question.Controls.OfType(Of Button).First(Function(B) B.Text.Replace("&", "") = "Yes").PerformClick())
+        Dim Dialog As LauncherDialog = WaitForForm(Of LauncherDialog)()
+        OnForm(Dialog, Sub()
+                           Dialog.LauncherPath = "/bin/true"
+                           Dialog.AcceptButton.PerformClick()
+                       End Sub)
+        Dim FrontEnd As New FrontEndClient(Run, "Dave")
+        Assert.Equal("/bin/true", Run.BL.Options.GetOption("Launcher Path").Value)
+        FrontEnd.Close()
+        Assert.Contains("value=""/bin/true""", File.ReadAllText(ComputerOptions()))
+    End Sub
+
+    <Fact>
     Public Sub SalFileStartsTheFrontEndWithoutLogin()
         Dim Run As New Session(WriteSalFile("Dave"))
         Dim FrontEnd As New FrontEndClient(Run, "Dave")
