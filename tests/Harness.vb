@@ -96,6 +96,16 @@ Friend Module Harness
         Return DirectCast(Form.Invoke(Function() Find(Of Control)(Form, Name).Text), String)
     End Function
 
+    ''' Answers the program's "Load Error" question with the button of the given text.
+    Public Sub ClickInQuestion(ByVal Answer As String)
+        Dim Question As Form = Nothing
+        WaitUntil(Function()
+                      Question = Application.OpenForms.OfType(Of Form).FirstOrDefault(Function(F) F.Visible AndAlso F.Text = "Load Error")
+                      Return Question IsNot Nothing
+                  End Function, "the question")
+        OnForm(Question, Sub() Question.Controls.OfType(Of Button).First(Function(B) B.Text.Replace("&", "") = Answer).PerformClick())
+    End Sub
+
     Public Sub Click(ByVal Form As Form, ByVal Name As String)
         OnForm(Form, Sub() Find(Of Button)(Form, Name).PerformClick())
     End Sub

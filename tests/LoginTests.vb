@@ -58,14 +58,27 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub AutoLoginShowsAWrongPassword()
+        Dim Run As New Session("PluginLib.AutoLogin", "username=tester", "password=wrong", "gamecode=DR", "charcode=DR002", "fecode=WIZ")
+        Dim Window As AutoLogin = WaitForForm(Of AutoLogin)()
+        WaitUntil(Function() TextOf(Window, "stbStatus") = "Error: Invalid password for username: tester", "the status line")
+        OnForm(Window, Sub() Window.Close())
+        Run.WaitForStop()
+    End Sub
+
+    <Fact>
+    Public Sub AnUnknownLoginClientOffersBLSGE()
+        Dim Run As New Session("PluginLib.Nothing")
+        ClickInQuestion("Yes")
+        Dim Window As BLSGE = WaitForForm(Of BLSGE)()
+        OnForm(Window, Sub() Window.Close())
+        Run.WaitForStop()
+    End Sub
+
+    <Fact>
     Public Sub AMissingLauncherIsAskedForAndKept()
         Dim Run As New Session("/nonexistent/Launcher.exe", New String() {WriteSalFile("Dave")})
-        Dim Question As Form = Nothing
-        WaitUntil(Function()
-                      Question = Application.OpenForms.OfType(Of Form).FirstOrDefault(Function(F) F.Visible AndAlso F.Text = "Load Error")
-                      Return Question IsNot Nothing
-                  End Function, "the question")
-        OnForm(Question, Sub() Question.Controls.OfType(Of Button).First(Function(B) B.Text.Replace("&", "") = "Yes").PerformClick())
+        ClickInQuestion("Yes")
         Dim Dialog As LauncherDialog = WaitForForm(Of LauncherDialog)()
         OnForm(Dialog, Sub()
                            Dialog.LauncherPath = "/bin/true"

@@ -60,6 +60,19 @@ Public Class PluginTests
     End Sub
 
     <Fact>
+    Public Sub PluginOptionsFollowTheirRules()
+        Dim Run As Session = Nothing
+        Dim FrontEnd As FrontEndClient = Start(Run)
+        FrontEnd.Command("@load TestPlugin")
+        FrontEnd.WaitFor("Error: The category 'Black Lightning' is reserved for internal use.")
+        FrontEnd.WaitFor("Error: There is no registered option with the given name.")
+        FrontEnd.WaitFor("Error: There is no registered option with the given name.")
+        FrontEnd.WaitFor("Changed: Own = first")
+        FrontEnd.WaitFor("Changed: Own = second")
+        FrontEnd.Close()
+    End Sub
+
+    <Fact>
     Public Sub UnloadSaysFarewellAndAMissingPluginIsTold()
         Dim Run As Session = Nothing
         Dim FrontEnd As FrontEndClient = Start(Run)
