@@ -99,6 +99,28 @@ Public Class CommandTests
     End Sub
 
     <Fact>
+    Public Sub PluginOptionsDialogShowsTheCharacterLevelAndGivesBackTheFrontEnd()
+        Dim Run As New Session(WriteSalFile("Dave"))
+        Dim FrontEnd As New FrontEndClient(Run, "Dave")
+        Dim Failure As Exception = Nothing
+        Dim Shower As New Threading.Thread(Sub()
+                                               Try
+                                                   Run.BL.ShowPluginOptions()
+                                               Catch ex As Exception
+                                                   Failure = ex
+                                               End Try
+                                           End Sub)
+        Shower.SetApartmentState(Threading.ApartmentState.STA)
+        Shower.Start()
+        Dim Dialog As TelroVik.Windows.Forms.OptionDialog = WaitForForm(Of TelroVik.Windows.Forms.OptionDialog)()
+        Assert.Contains("Character: Dave", Dialog.ValueIndexNames.Values)
+        OnForm(Dialog, Sub() Find(Of Button)(Dialog, "btnCancel").PerformClick())
+        Assert.True(Shower.Join(30000))
+        Assert.Null(Failure)
+        FrontEnd.Close()
+    End Sub
+
+    <Fact>
     Public Sub LaunchFromWindowsWritesAndRestoresTheRegistry()
         Dim Command As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Classes\Simutronics.Autolaunch\Shell\Open\command")
         Dim Before As Object = Command.GetValue(Nothing)
