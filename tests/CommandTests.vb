@@ -42,8 +42,7 @@ Public Class CommandTests
         Window = WaitForForm(Of BLSGE)()
         Assert.Equal("", TextOf(Window, "txtUsername"))
         Assert.Equal("", TextOf(Window, "txtPassword"))
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Fact>
@@ -88,14 +87,12 @@ Public Class CommandTests
                            Find(Of Button)(Dialog, "btnOK").PerformClick()
                        End Sub)
         WaitUntil(Function() Not Dialog.Visible, "the dialog to close")
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
 
         Run = New Session()
         Window = WaitForForm(Of BLSGE)()
         Assert.Equal("/usr/bin/next", Run.BL.Options.GetOption("Next Tool").Value)
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Fact>
@@ -129,16 +126,14 @@ Public Class CommandTests
         SetOption(Run, "Launch from Windows", True)
         Assert.Equal("""" & Application.ExecutablePath & """ %1", Command.GetValue(Nothing))
         Assert.Equal(Before, Run.BL.Options.GetOption("Backup SAL Launch").Value)
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
 
         Run = New Session()
         Window = WaitForForm(Of BLSGE)()
         Assert.Equal(True, Run.BL.Options.GetOption("Launch from Windows").Value)
         SetOption(Run, "Launch from Windows", False)
         Assert.Equal(Before, Command.GetValue(Nothing))
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     ''' Changes an option and applies every new value, as the options dialog's OK does.

@@ -203,6 +203,12 @@ Friend Class Session
 
     Private Shared _Last As Process
 
+    ''' Closes a window of the program, which ends its login, and waits until the program has stopped.
+    Public Sub Close(ByVal Window As Form)
+        OnForm(Window, Sub() Window.Close())
+        WaitForStop()
+    End Sub
+
     ''' Waits until the program has stopped.
     Public Sub WaitForStop()
         If _Process IsNot Nothing Then

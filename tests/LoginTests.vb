@@ -9,8 +9,7 @@ Public Class LoginTests
         Dim Run As New Session()
         Dim Window As BLSGE = WaitForForm(Of BLSGE)()
         Assert.Equal("Enter your username and password.", TextOf(Window, "stbStatus"))
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Theory>
@@ -36,8 +35,7 @@ Public Class LoginTests
         SelectRow(Window, "lsvGames", "none")
         Click(Window, "btnNext")
         Assert.Equal("You must select a game to continue.", TextOf(Window, "stbStatus"))
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Fact>
@@ -53,8 +51,7 @@ Public Class LoginTests
         Dim Run As New Session("PluginLib.AutoLogin", "username=tester", "gamecode=DR", "charcode=DR002", "fecode=WIZ")
         Dim Window As AutoLogin = WaitForForm(Of AutoLogin)()
         WaitUntil(Function() TextOf(Window, "stbStatus") = "No password specified.", "the status line")
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Fact>
@@ -62,8 +59,7 @@ Public Class LoginTests
         Dim Run As New Session("PluginLib.AutoLogin", "username=tester", "password=wrong", "gamecode=DR", "charcode=DR002", "fecode=WIZ")
         Dim Window As AutoLogin = WaitForForm(Of AutoLogin)()
         WaitUntil(Function() TextOf(Window, "stbStatus") = "Error: Invalid password for username: tester", "the status line")
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Fact>
@@ -71,8 +67,7 @@ Public Class LoginTests
         Dim Run As New Session("PluginLib.Nothing")
         ClickInQuestion("Yes")
         Dim Window As BLSGE = WaitForForm(Of BLSGE)()
-        OnForm(Window, Sub() Window.Close())
-        Run.WaitForStop()
+        Run.Close(Window)
     End Sub
 
     <Fact>

@@ -3,15 +3,13 @@ Imports Xunit
 
 ''' <summary>The plugins, loaded with @load from the StormFront front end of a session file.</summary>
 Public Class PluginTests
-    Private Shared Function Start(ByRef Run As Session) As FrontEndClient
-        Run = Session.Spawn(WriteSalFile("Bob"))
-        Return New FrontEndClient(Run, "Bob")
+    Private Shared Function Start() As FrontEndClient
+        Return New FrontEndClient(Session.Spawn(WriteSalFile("Bob")), "Bob")
     End Function
 
     <Fact>
     Public Sub SamplePluginEchoes()
-        Dim Run As Session = Nothing
-        Dim FrontEnd As FrontEndClient = Start(Run)
+        Dim FrontEnd As FrontEndClient = Start()
         FrontEnd.Ask("@load SamplePlugin", "Welcome to the Sample Plugin.")
         ' A suppressed command goes no further: the game server never hears it.
         Dim Answer As String = FrontEnd.Ask("@echo hello world", "hello world") & FrontEnd.Ask("look", "The game heard: look")
@@ -27,8 +25,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub TimersExpireAndStop()
-        Dim Run As Session = Nothing
-        Dim FrontEnd As FrontEndClient = Start(Run)
+        Dim FrontEnd As FrontEndClient = Start()
         FrontEnd.Ask("@load SamplePlugin", "Welcome to the Sample Plugin.")
         FrontEnd.Command("@timer create 1 3 200")
         For I As Integer = 1 To 3
@@ -46,8 +43,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub DevPluginLogsBothDirections()
-        Dim Run As Session = Nothing
-        Dim FrontEnd As FrontEndClient = Start(Run)
+        Dim FrontEnd As FrontEndClient = Start()
         Dim LogFile As String = Path.Combine(Harness.Scratch, "desktop", "x.txt")
         File.Delete(LogFile)
         FrontEnd.Command("@load DevPlugin")
@@ -61,8 +57,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub PluginOptionsFollowTheirRules()
-        Dim Run As Session = Nothing
-        Dim FrontEnd As FrontEndClient = Start(Run)
+        Dim FrontEnd As FrontEndClient = Start()
         FrontEnd.Command("@load TestPlugin")
         FrontEnd.WaitFor("Error: The category 'Black Lightning' is reserved for internal use.")
         FrontEnd.WaitFor("Error: There is no registered option with the given name.")
@@ -74,8 +69,7 @@ Public Class PluginTests
 
     <Fact>
     Public Sub UnloadSaysFarewellAndAMissingPluginIsTold()
-        Dim Run As Session = Nothing
-        Dim FrontEnd As FrontEndClient = Start(Run)
+        Dim FrontEnd As FrontEndClient = Start()
         FrontEnd.Ask("@load SamplePlugin", "Welcome to the Sample Plugin.")
         FrontEnd.Ask("@unload SamplePlugin", "Thanks for using the Sample Plugin.")
         FrontEnd.Command("@echo gone")
