@@ -19,8 +19,11 @@ cp stubs/win.ini "$S/windows/"
 XML
 export SystemRoot="$S/windows" MONO_REGISTRY_PATH="$S/registry" XDG_CONFIG_HOME="$S/config"
 export XDG_DESKTOP_DIR="$S/desktop" MONO_IOMAP=all BLACKLIGHTNING_LOGIN_SERVER=localhost
-mono bin/Stubs.exe game-server 4901 & GAME=$!
-mono bin/Stubs.exe login-server bin/logins.txt 4901 & LOGIN=$!
-trap 'kill $GAME $LOGIN 2>/dev/null' EXIT
-sleep 1
+# A start while another runs uses that one's servers, and the program hands its arguments on.
+if ! pgrep -f "Stubs.exe game-server" >/dev/null; then
+  mono bin/Stubs.exe game-server 4901 & GAME=$!
+  mono bin/Stubs.exe login-server bin/logins.txt 4901 & LOGIN=$!
+  trap 'kill $GAME $LOGIN 2>/dev/null' EXIT
+  sleep 1
+fi
 cd bin && mono BlackLightning.exe "$@"

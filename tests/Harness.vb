@@ -39,7 +39,6 @@ Friend Module Harness
         LoginServer = New Stubs.LoginServer(Path.Combine(Output, "logins.txt"), GameServer.Port)
         Instances = DirectCast(GetType(BlackLightning.BlackLightning).GetField("_Instances", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), List(Of BlackLightning.BlackLightning))
         Instances.Add(Nothing)
-        AddHandler AppDomain.CurrentDomain.UnhandledException, Sub(S, E) IO.File.AppendAllText("/tmp/dbg.log", E.ExceptionObject.ToString & vbLf)
     End Sub
 
     ''' The computer's options file of the program running in this process.
@@ -194,11 +193,16 @@ Friend Class Session
         ' The program runs one instance at a time: one that a failed test left running goes first.
         If _Last IsNot Nothing AndAlso Not _Last.HasExited Then _Last.Kill()
         File.WriteAllText(Output & "BlackLightning.options", "<options name=""Black Lightning""><option name=""Launcher Path"" value=""/bin/true"" /></options>")
+        _Last = Start(Args)
+        Return New Session(_Last)
+    End Function
+
+    ''' Starts BlackLightning.exe, leaving one that runs as it is.
+    Public Shared Function Start(ByVal ParamArray Args As String()) As Process
         Dim Info As New ProcessStartInfo("mono", """" & Output & "BlackLightning.exe"" " & String.Join(" ", Args))
         Info.UseShellExecute = False
         Info.WorkingDirectory = Output
-        _Last = Process.Start(Info)
-        Return New Session(_Last)
+        Return Process.Start(Info)
     End Function
 
     Private Shared _Last As Process
@@ -290,9 +294,13 @@ Friend Class FrontEndClient
         Return WaitFor(Expected)
     End Function
 
-    ''' Closes the front end, which stops the program.
+    ''' Closes the front end, which stops the program where it was the last.
     Public Sub Close()
-        _Client.Close()
+        Disconnect()
         _Session.WaitForStop()
+    End Sub
+
+    Public Sub Disconnect()
+        _Client.Close()
     End Sub
 End Class

@@ -92,4 +92,19 @@ Public Class LoginTests
         FrontEnd.Ask("look", "The game heard: look")
         FrontEnd.Close()
     End Sub
+
+    <Fact>
+    Public Sub ASecondStartOpensASecondSessionInTheRunningProgram()
+        Dim Run As Session = Session.Spawn(WriteSalFile("Bob"))
+        Dim First As New FrontEndClient(Run, "Bob")
+        ' The second start hands its session file to the running program, and ends once the
+        ' program has started that session's front end.
+        Dim Second As Process = Session.Start(WriteSalFile("Ann"))
+        Dim Other As New FrontEndClient(Run, "Ann")
+        WaitUntil(Function() Second.HasExited, "the second start to end")
+        Other.Ask("look", "The game heard: look")
+        Other.Disconnect()
+        First.Ask("look", "The game heard: look")
+        First.Close()
+    End Sub
 End Class

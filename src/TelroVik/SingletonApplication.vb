@@ -115,7 +115,15 @@ Private Function IsFirstInstance() As Boolean
     _Mutex = New Mutex(False, "Local\" & _CommonName)
     ' A zero timeout makes WaitOne return at once: True means this process now owns the mutex, and
     ' False means another process already holds it.
-    Return _Mutex.WaitOne(TimeSpan.Zero, False)
+    If Not _Mutex.WaitOne(TimeSpan.Zero, False) Then Return False
+    ' Where a named mutex is kept to one process (Mono), the channel tells instead: it cannot be
+    ' opened while another process holds it.
+    Try
+        _Channel = New IpcChannel(_CommonName)
+    Catch ex As TargetInvocationException
+        Return False
+    End Try
+    Return True
 End Function
 
 Private Sub SetupMainInstance()
