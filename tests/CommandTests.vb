@@ -84,6 +84,8 @@ Public Class CommandTests
         OnForm(Dialog, Sub()
                            ' The value is set as the dialog's grid sets it, at the option level it shows.
                            TypeDescriptor.GetProperties(Dialog.RootOptionSet).Find("Next Tool", False).SetValue(Dialog.RootOptionSet, "/usr/bin/next")
+                           ' OK keeps what was set at one level while another one is shown.
+                           Find(Of ComboBox)(Dialog, "ddlOptionLevel").SelectedIndex = 0
                            Find(Of Button)(Dialog, "btnOK").PerformClick()
                        End Sub)
         WaitUntil(Function() Not Dialog.Visible, "the dialog to close")
@@ -119,12 +121,13 @@ Public Class CommandTests
 
     <Fact>
     Public Sub LaunchFromWindowsWritesAndRestoresTheRegistry()
-        Dim Command As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Classes\Simutronics.Autolaunch\Shell\Open\command")
-        Dim Before As Object = Command.GetValue(Nothing)
+        ' The computer's options point at the launcher, as the start command leaves them.
+        File.WriteAllText(ComputerOptions(), "<options name=""Black Lightning""><option name=""Launcher Path"" value=""/bin/true"" /></options>")
         Dim Run As New Session()
+        Dim Before As Object = CommandValue()
         Dim Window As BLSGE = WaitForForm(Of BLSGE)()
         SetOption(Run, "Launch from Windows", True)
-        Assert.Equal("""" & Application.ExecutablePath & """ %1", Command.GetValue(Nothing))
+        Assert.Equal("""" & Application.ExecutablePath & """ %1", CommandValue())
         Assert.Equal(Before, Run.BL.Options.GetOption("Backup SAL Launch").Value)
         Run.Close(Window)
 
@@ -132,9 +135,27 @@ Public Class CommandTests
         Window = WaitForForm(Of BLSGE)()
         Assert.Equal(True, Run.BL.Options.GetOption("Launch from Windows").Value)
         SetOption(Run, "Launch from Windows", False)
-        Assert.Equal(Before, Command.GetValue(Nothing))
+        Assert.Equal(Before, CommandValue())
         Run.Close(Window)
+
+        ' Without the key the program starts, and switching the option on makes the key.
+        Registry.LocalMachine.DeleteSubKeyTree("Software\Classes\Simutronics.Autolaunch")
+        Run = New Session()
+        Window = WaitForForm(Of BLSGE)()
+        Assert.Equal(False, Run.BL.Options.GetOption("Launch from Windows").Value)
+        SetOption(Run, "Launch from Windows", True)
+        Assert.Equal("""" & Application.ExecutablePath & """ %1", CommandValue())
+        SetOption(Run, "Launch from Windows", False)
+        Run.Close(Window)
+        Registry.LocalMachine.CreateSubKey(CommandKey).SetValue(Nothing, Before)
     End Sub
+
+    Private Const CommandKey As String = "Software\Classes\Simutronics.Autolaunch\Shell\Open\command"
+
+    ''' The command that Windows runs for a session file, read from a key opened anew each time.
+    Private Shared Function CommandValue() As Object
+        Return Registry.LocalMachine.OpenSubKey(CommandKey).GetValue(Nothing)
+    End Function
 
     ''' Changes an option and applies every new value, as the options dialog's OK does.
     Private Shared Sub SetOption(ByVal Run As Session, ByVal Name As String, ByVal Value As Object)

@@ -39,6 +39,26 @@ Public Class LoginTests
     End Sub
 
     <Fact>
+    Public Sub GoingBackTakesANewGameAndNewCredentials()
+        Dim Run As New Session()
+        Dim Window As BLSGE = WaitForForm(Of BLSGE)()
+        EnterLogin(Window, "tester", "secret")
+        OnForm(Window, Sub() Find(Of CheckBox)(Window, "chbAllowedGames").Checked = False)
+        SelectRow(Window, "lsvGames", "DR")
+        Click(Window, "btnNext")
+        Click(Window, "btnBack")
+        SelectRow(Window, "lsvGames", "GS")
+        Click(Window, "btnNext")
+        Assert.Equal(New String() {"Carol"}, DirectCast(Window.Invoke(Function() Find(Of ListView)(Window, "lsvChars").Items.Cast(Of ListViewItem).Select(Function(Item) Item.Text).ToArray()), String()))
+        Click(Window, "btnBack")
+        OnForm(Window, Sub() Find(Of CheckBox)(Window, "chbAllowedGames").Checked = True)
+        Click(Window, "btnBack")
+        EnterLogin(Window, "nobody", "secret")
+        Assert.Equal("Error: Unknown username: nobody", TextOf(Window, "stbStatus"))
+        Run.Close(Window)
+    End Sub
+
+    <Fact>
     Public Sub AutoLoginLogsInFromTheCommandLine()
         Dim Run As New Session("PluginLib.AutoLogin", "username=tester", "password=secret", "gamecode=DR", "charcode=DR002", "fecode=WIZ")
         Dim FrontEnd As New FrontEndClient(Run, "Alice")
@@ -90,6 +110,8 @@ Public Class LoginTests
         Dim Run As New Session(WriteSalFile("Dave"))
         Dim FrontEnd As New FrontEndClient(Run, "Dave")
         FrontEnd.Ask("look", "The game heard: look")
+        ' Speech that ends with its target has no text, so it goes on as a plain command.
+        FrontEnd.Ask("say @bob", "The game heard: say @bob")
         FrontEnd.Close()
     End Sub
 

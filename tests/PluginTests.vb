@@ -64,6 +64,9 @@ Public Class PluginTests
         FrontEnd.WaitFor("Error: There is no registered option with the given name.")
         FrontEnd.WaitFor("Changed: Own = first")
         FrontEnd.WaitFor("Changed: Own = second")
+        ' The program's own option can be neither taken over nor removed.
+        FrontEnd.WaitFor("Error: The category 'Black Lightning' is reserved for internal use.")
+        FrontEnd.WaitFor("Error: Options in the category 'Black Lightning' are reserved for internal use.")
         FrontEnd.Close()
     End Sub
 

@@ -1,9 +1,13 @@
 Imports System.IO
+Imports System.Net
+Imports System.Text.RegularExpressions
+Imports System.Threading
 Imports Xunit
 Imports BlackLightning
 Imports BlackLightning.PluginLib
 Imports BlackLightning.PluginLib.LoginClients
 Imports BlackLightning.PluginLib.Modules
+Imports BlackLightning.PluginLib.Modules.Packets
 Imports BlackLightning.PluginLib.Modules.Packets.StormFront
 Imports TelroVik.Configuration
 
@@ -55,6 +59,52 @@ Public Class RuleTests
     End Sub
 
     <Fact>
+    Public Sub FiltersAndErrorReportsBearWhatAPacketLacks()
+        Dim Plain As SFSpeechCommandPacket = SFSpeechCommandPacket.Parse(Program.FrontEnd, "<c>say hi" & vbLf)
+        Dim Anything As New Regex(".*")
+        Assert.False(New SpeechCommandPacketFilter(Program.FrontEnd, Program.GameServer) With {.TargetRegex = Anything}.DynamicMatch(Plain))
+        Assert.False(New SpeechCommandPacketFilter(Program.FrontEnd, Program.GameServer) With {.ToneRegex = Anything}.DynamicMatch(Plain))
+        Assert.False(New SpeechCommandPacketFilter(Program.FrontEnd, Program.GameServer) With {.StyleRegex = Anything}.DynamicMatch(Plain))
+        Assert.False(New SpeechCommandPacketFilter(Program.FrontEnd, Program.GameServer) With {.LanguageRegex = Anything}.DynamicMatch(Plain))
+        Assert.False(New SpeechCommandPacketFilter(Program.FrontEnd, Program.GameServer) With {.ThrowRegex = Anything}.DynamicMatch(Plain))
+
+        ' An exception that was never thrown has no stack trace.
+        Dim Report As String = New ExceptionPacket(New InvalidOperationException("outer", New FormatException("inner"))).CreateOutput()
+        Assert.Contains("Message: outer", Report)
+        Assert.Contains("Message: inner", Report)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionsSendConcurrentTextWholeAndFindASplitTerminator()
+        Dim Listener As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        Listener.Start()
+        Dim Client As New TelroVik.Net.Connection
+        Client.Connect(IPAddress.Loopback, DirectCast(Listener.LocalEndpoint, IPEndPoint).Port)
+        Dim Server As Sockets.Socket = Listener.AcceptSocket()
+        Server.ReceiveTimeout = 10000
+        Dim Senders As List(Of Thread) = Enumerable.Range(0, 4).Select(Function(I) New Thread(Sub() Client.Send(New String(ChrW(AscW("a"c) + I), 20000)))).ToList()
+        Senders.ForEach(Sub(Sender) Sender.Start())
+        Dim Received As New Text.StringBuilder, Buffer(4095) As Byte
+        While Received.Length < 80000
+            Received.Append(Text.Encoding.ASCII.GetString(Buffer, 0, Server.Receive(Buffer)))
+        End While
+        Assert.True(Senders.All(Function(Sender) Sender.Join(10000)), "Every blocking send returns.")
+        Assert.Equal(4, Regex.Matches(Received.ToString(), "(.)\1{19999}").Count)
+
+        Dim Packets As New List(Of String)
+        Dim Reader As New TelroVik.Net.PacketConnection(Client, vbCrLf)
+        AddHandler Reader.PacketReceived, Sub(Sender, e) Packets.Add(e.Packet.CreateOutput())
+        Server.Send(Text.Encoding.ASCII.GetBytes("one" & vbCr))
+        Reader.CheckForPackets()
+        Server.Send(Text.Encoding.ASCII.GetBytes(vbLf & "two" & vbCrLf))
+        Reader.CheckForPackets()
+        Assert.Equal(New String() {"one" & vbCrLf, "two" & vbCrLf}, Packets)
+        Server.Close()
+        Client.Disconnect()
+        Listener.Stop()
+    End Sub
+
+    <Fact>
     Public Sub SessionFilesReadTheirCodesAndSurviveASave()
         Dim Sal As New SalFile("Bob", "GAME=PLAY" & vbCrLf & "GAMECODE=DR" & vbCrLf & "GAMEHOST=localhost" & vbCrLf & "GAMEPORT=4901" & vbCrLf & "KEY=abc" & vbCrLf)
         Assert.Equal(PluginLib.FrontEnd.Wizard, Sal.FrontEnd)
@@ -83,6 +133,34 @@ Public Class RuleTests
         Again.Initialize(New OptionInitializer(GetType(String), "", Nothing, Nothing, False, False, "key", 2, 1))
         Assert.Equal("secret", Again.Value)
         Assert.Null(Password.Save(2))
+
+        ' Character data reads as the element's text.
+        File.WriteAllText(Path.Combine(Scratch, "text.xml"), "<options><![CDATA[a < b]]></options>")
+        Assert.Equal("a < b", New TelroVik.Xml.XmlFile(Path.Combine(Scratch, "text.xml")).RootTag.Text)
+    End Sub
+
+    <Fact>
+    Public Sub OptionEventsCarryTheNewValueAndARemovedOptionLeavesItsSet()
+        Dim Options As New OptionSet("Set")
+        Dim First As New [Option]("First"), Second As New [Option]("Second")
+        Options.AddOption(First)
+        Options.AddOption(Second)
+        First.Initialize(New OptionInitializer(GetType(String), "", 1))
+        Dim Seen As New List(Of Object)
+        AddHandler Options.OptionTemporaryValueChanged, Sub(Sender, e) Seen.Add(e.NewValue)
+        AddHandler Options.OptionValueChanged, Sub(Sender, e) Seen.Add(e.NewValue)
+        First.Value = "typed"
+        Assert.Equal(New Object() {"typed"}, Seen)
+        Options.RemoveOption("First")
+        Assert.Same(Second, Options.DefaultOption)
+        First.ApplyNewValue()
+        Assert.Equal(1, Seen.Count)
+
+        ' A value whose first setting was refused is unset both ways, so it has not changed.
+        Dim Refused As New [Option]("Refused")
+        AddHandler Refused.TemporaryValueChanging, Sub(Sender, e) e.Cancel = True
+        Refused(1) = "x"
+        Assert.False(Refused.HasValueChanged(1))
     End Sub
 
     <Fact>

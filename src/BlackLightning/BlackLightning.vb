@@ -658,7 +658,9 @@ Friend Class BlackLightning
 
     ' Timers registered by the login client are removed once it finishes, so none fire after
     ' login.
-    Timekeeper.Timers.RemoveAll(AddressOf New Timer.OwnerMatches(LoginClient).Check)
+    SyncLock Timekeeper.Timers
+      Timekeeper.Timers.RemoveAll(AddressOf New Timer.OwnerMatches(LoginClient).Check)
+    End SyncLock
 
     Return SalFile
   End Function 'Login
@@ -673,6 +675,8 @@ Friend Class BlackLightning
     Else
       BackupLaunchPathOption.Value = BackupLaunchPathOption.DefaultValue
     End If
+    ' Applied at once: an apply pass that has already gone past the backup would leave it pending.
+    BackupLaunchPathOption.ApplyNewValue()
     ' The bare file name "win.ini" is resolved by Windows to the file in the Windows directory,
     ' the same file read above through SystemRoot.
     WritePrivateProfileString("Simutronics", "LauncherPath", Path, "win.ini")
@@ -687,19 +691,25 @@ Friend Class BlackLightning
   End Function 'AssociatedWithSGE
 
   Private Sub AssociateWithSAL(ByVal Yes As Boolean)
-    Dim sal_com As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Classes\Simutronics.Autolaunch\Shell\Open\command", True)
-    Dim BackupLaunchPathOption As [Option] = _Options.GetOption(BackupSALLaunchOptionName)
-    ' Don't need to check the backup path since AssociatedWithSAL() would have returned false...
-    Dim Path As String = If(Yes, """" & Application.ExecutablePath & """ %1", TryCast(BackupLaunchPathOption.Value, String))
-    BackupLaunchPathOption.Value = If(Yes, sal_com.GetValue(Nothing), TryCast(BackupLaunchPathOption.DefaultValue, String))
-    sal_com.SetValue(Nothing, Path)
+    ' The key is made where it is missing; a command that was not there is backed up as the default.
+    Using sal_com As RegistryKey = Registry.LocalMachine.CreateSubKey("Software\Classes\Simutronics.Autolaunch\Shell\Open\command")
+      Dim BackupLaunchPathOption As [Option] = _Options.GetOption(BackupSALLaunchOptionName)
+      ' Don't need to check the backup path since AssociatedWithSAL() would have returned false...
+      Dim Path As String = If(Yes, """" & Application.ExecutablePath & """ %1", TryCast(BackupLaunchPathOption.Value, String))
+      BackupLaunchPathOption.Value = If(Yes, sal_com.GetValue(Nothing, BackupLaunchPathOption.DefaultValue), TryCast(BackupLaunchPathOption.DefaultValue, String))
+      BackupLaunchPathOption.ApplyNewValue()
+      sal_com.SetValue(Nothing, Path)
+    End Using
   End Sub 'AssociateWithSAL
 
   Private Function AssociatedWithSAL() As Boolean
-    Dim sal_com As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Classes\Simutronics.Autolaunch\Shell\Open\command", True)
-    ' The command must match exactly, apart from case, the quoted executable path followed by %1,
-    ' as written by AssociateWithSAL.
-    Return (TryCast(sal_com.GetValue(Nothing), String).ToLower = """" & Application.ExecutablePath.ToLower & """ %1")
+    ' Read only: without the key, or without its command, nothing is associated.
+    Using sal_com As RegistryKey = Registry.LocalMachine.OpenSubKey("Software\Classes\Simutronics.Autolaunch\Shell\Open\command")
+      If sal_com Is Nothing Then Return False
+      ' The command must match exactly, apart from case, the quoted executable path followed by %1,
+      ' as written by AssociateWithSAL.
+      Return (TryCast(sal_com.GetValue(Nothing, ""), String).ToLower = """" & Application.ExecutablePath.ToLower & """ %1")
+    End Using
   End Function 'AssociatedWithSAL
 
   Friend Sub MessageReceived(ByVal Sender As Object, ByVal e As PluginLib.SendMessageEventArgs)
@@ -709,10 +719,14 @@ Friend Class BlackLightning
       Dim SM As PluginLib.RegisterTimerMessage = TryCast(e.Message, PluginLib.RegisterTimerMessage)
       ' Timers are keyed by the sending handler and the message ID. Unregistering removes every
       ' timer with that pair.
-      Timekeeper.Timers.Add(New Timer(TryCast(Sender, PluginLib.IMessageHandler), SM.ID, SM.Start, SM.ExpireCount, SM.Interval))
+      SyncLock Timekeeper.Timers
+        Timekeeper.Timers.Add(New Timer(TryCast(Sender, PluginLib.IMessageHandler), SM.ID, SM.Start, SM.ExpireCount, SM.Interval))
+      End SyncLock
     ElseIf TypeOf e.Message Is PluginLib.UnregisterTimerMessage Then
       Dim SM As PluginLib.UnregisterTimerMessage = TryCast(e.Message, PluginLib.UnregisterTimerMessage)
-      Timekeeper.Timers.RemoveAll(AddressOf New Timer.IDMatches(TryCast(Sender, PluginLib.IMessageHandler), SM.ID).Check)
+      SyncLock Timekeeper.Timers
+        Timekeeper.Timers.RemoveAll(AddressOf New Timer.IDMatches(TryCast(Sender, PluginLib.IMessageHandler), SM.ID).Check)
+      End SyncLock
     ElseIf TypeOf e.Message Is PluginLib.RegisterOptionMessage Then
       Dim SM As PluginLib.RegisterOptionMessage = TryCast(e.Message, PluginLib.RegisterOptionMessage)
       ' Login clients run before a character is known, so their values are the computer's and the user's.

@@ -83,18 +83,20 @@ Namespace BlackLightning
                 _Proxy.Initialize(BlackLightning.ApplicationPath & _Filename)
             Catch ex As Exception
                 ' _Proxy is still Nothing if creation itself failed; the domain is unloaded either
-                ' way so a failed load does not keep it alive.
+                ' way, and the options let go of this plugin, so a failed load does not keep it alive.
                 If Me._Proxy IsNot Nothing Then
                     Me._Proxy.Unload()
                 End If
+                RemoveHandler _Options.OptionValueChanged, AddressOf OptionValueChanged
                 AppDomain.Unload(_Domain)
                 Throw New LoadException("Unable to load plugin from filename: " & Filename, ex)
             End Try
 
             'Check version
             If Not BlackLightning.IsVersionCompatible(_Proxy.BLVersion) Then
-                ' Handlers are not attached yet, so only the proxy and domain need releasing.
+                ' Only the options' handler is attached yet; it goes with the proxy and domain.
                 _Proxy.Unload()
+                RemoveHandler _Options.OptionValueChanged, AddressOf OptionValueChanged
                 AppDomain.Unload(_Domain)
                 Throw New LoadException("The plugin could not be loaded because it is not compatible with the current version of Black Lightning.")
             End If
@@ -439,7 +441,9 @@ Namespace BlackLightning
         End Sub
 
         Private Sub MessageReceived_Plugin_RegisterOption(ByVal Message As RegisterOptionMessage)
-            If Message.Category = OptionCategory Then
+            ' An option of the reserved category is refused, whether named by the message's
+            ' category or already registered under the name.
+            If Message.Category = OptionCategory OrElse (_Options.HasOption(Message.Name) AndAlso _Options.GetOption(Message.Name).Category = OptionCategory) Then
                 ' Errors go back to the plugin as an ErrorMessage instead of being thrown across
                 ' the domain boundary.
                 Me.HandleMessage(New ErrorMessage(Message, New InvalidOperationException("The category '" & OptionCategory & "' is reserved for internal use.")))
@@ -453,6 +457,8 @@ Namespace BlackLightning
         Private Sub MessageReceived_Plugin_UnregisterOption(ByVal Message As UnregisterOptionMessage)
             If Not _Options.HasOption(Message.Name) Then
                 Me.HandleMessage(New ErrorMessage(Message, New ArgumentException("There is no registered option with the given name.")))
+            ElseIf _Options.GetOption(Message.Name).Category = OptionCategory Then
+                Me.HandleMessage(New ErrorMessage(Message, New InvalidOperationException("Options in the category '" & OptionCategory & "' are reserved for internal use.")))
             Else
                 _Options.RemoveOption(Message.Name)
             End If

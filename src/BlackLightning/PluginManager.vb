@@ -83,7 +83,9 @@ Namespace BlackLightning
         ''' Drops the packet registrations and timers of an unloaded plugin or module.
         Private Sub Forget(ByVal Handler As IPacketHandler)
             _BlackLightning.PacketRegistry.Unregister(Handler)
-            _BlackLightning.Timekeeper.Timers.RemoveAll(AddressOf New Timer.OwnerMatches(Handler).Check)
+            SyncLock _BlackLightning.Timekeeper.Timers
+                _BlackLightning.Timekeeper.Timers.RemoveAll(AddressOf New Timer.OwnerMatches(Handler).Check)
+            End SyncLock
         End Sub
 
         Private Sub MessageReceived(ByVal Sender As Object, ByVal e As SendMessageEventArgs)

@@ -88,7 +88,7 @@ Namespace BlackLightning
 			End Get
 		End Property
 
-		''' <summary>Gets a list of timers ordered by their next expiration</summary>
+		''' <summary>Gets a list of timers ordered by their next expiration; lock it while changing it</summary>
 		Public ReadOnly Property Timers() As TelroVik.Collections.Generic.SortedList(Of Timer)
 			Get
 				Return _Timers
@@ -106,24 +106,30 @@ Namespace BlackLightning
 		''' The list is ordered by next expiration. The head is taken, updated, and re-added if
 		''' still alive, until the head did not fire or the list is empty. For example, with timers
 		''' due 50 ms ago and 200 ms ahead, the first fires and is re-sorted, then the second fires
-		''' zero times and the pass ends.
+		''' zero times and the pass ends. The list is locked while it is read and changed, but not
+		''' while a timer's owner runs, since the owner may wait on a thread that changes the list.
 		''' </summary>
 		Private Sub Update()
-			If (_Timers.Count = 0) Then Return
 			Dim updateDone As Boolean = False
 			While Not updateDone
-				Dim [next] As Timer = _Timers(0)
-				' The head is removed before Update so that re-adding it places it by its new
-				' expiration time; dead timers are simply not re-added.
-				_Timers.RemoveAt(0)
+				Dim [next] As Timer
+				SyncLock _Timers
+					If (_Timers.Count = 0) Then Return
+					[next] = _Timers(0)
+				End SyncLock
 
 				Dim count As Integer = [next].Update()
-				If [next].IsAlive Then _Timers.Add([next])
-				' Because the list is sorted, a head that did not fire means no later timer is due
-				' yet.
-				If count = 0 Then updateDone = True
+				SyncLock _Timers
+					' The head stays listed during Update, so a timer removed meanwhile is not
+					' re-added. Re-adding it places it by its new expiration time; dead timers are
+					' simply not re-added.
+					If _Timers.Remove([next]) AndAlso [next].IsAlive Then _Timers.Add([next])
+					' Because the list is sorted, a head that did not fire means no later timer is
+					' due yet.
+					If count = 0 Then updateDone = True
 
-				If _Timers.Count = 0 Then updateDone = True
+					If _Timers.Count = 0 Then updateDone = True
+				End SyncLock
 			End While
 		End Sub
 	End Class

@@ -97,10 +97,11 @@ Public Event ApplicationInstanceStart As ApplicationInstanceStartHandler
 
 #Region " Private Fields "
 ''' <summary>
-''' The entry assembly's name is used for both the mutex and the IPC port name, so any two programs
-''' with the same assembly name share a single instance.
+''' The entry assembly's name, with the session's number, is used for both the mutex and the IPC
+''' port name, so any two programs with the same assembly name in one session share a single
+''' instance. The port name is seen by every session, the mutex by its own only.
 ''' </summary>
-Private ReadOnly _CommonName As String = Assembly.GetEntryAssembly.GetName.Name
+Private ReadOnly _CommonName As String = Assembly.GetEntryAssembly.GetName.Name & "." & Process.GetCurrentProcess.SessionId
 Private _Mutex As Mutex = Nothing
 Private _Channel As IChannel = Nothing
 Private _Form As System.Windows.Forms.Form = Nothing
@@ -172,12 +173,14 @@ End Sub
 
 Friend Sub DataReceived(Args As String())
     If (_Form IsNot Nothing) Then
-        ' If we want to activate the form, then restore and bring it to the front
+        ' If we want to activate the form, then restore and bring it to the front, on its own thread
         If _Activate Then
-            _Form.Activate()
-            If _Form.WindowState = System.Windows.Forms.FormWindowState.Minimized Then
-                _Form.WindowState = System.Windows.Forms.FormWindowState.Normal
-            End If
+            _Form.Invoke(Sub()
+                             _Form.Activate()
+                             If _Form.WindowState = System.Windows.Forms.FormWindowState.Minimized Then
+                                 _Form.WindowState = System.Windows.Forms.FormWindowState.Normal
+                             End If
+                         End Sub)
         End If
     End If
 

@@ -7,7 +7,8 @@ Imports BlackLightning.PluginLib.Modules
 Namespace TestPlugin
     ''' <summary>
     ''' A plugin for the tests: on load it asks for what the option rules refuse and changes an
-    ''' option of its own, and tells the front end what comes back.
+    ''' option of its own, and once loaded it reaches for the program's own option; it tells the
+    ''' front end what comes back.
     ''' </summary>
     Public Class OptionsPlugin
         Inherits Plugin
@@ -26,6 +27,10 @@ Namespace TestPlugin
                 UnregisterOption("Missing")
                 RegisterOption("Own", GetType(String), "first")
                 ChangeOptionValue("Own", "second")
+                RegisterTimer(1, Date.Now)
+            ElseIf TypeOf Message Is TimerExpiredMessage Then
+                RegisterOption("Allow on Network", GetType(Boolean), True, Nothing, "Mine")
+                UnregisterOption("Allow on Network")
             ElseIf TypeOf Message Is ErrorMessage Then
                 SendToFrontEnd("Error: " & DirectCast(Message, ErrorMessage).Exception.Message)
             ElseIf TypeOf Message Is OptionValueChangedMessage Then

@@ -274,12 +274,13 @@ Namespace TelroVik.Configuration
             _Editor = Nothing
             _Converter = Nothing
 
-            'Convert values back to string
+            'Convert values back to string, encrypted as they are loaded, for Initialize decrypts them
             _DefaultValue = Converter.ConvertTo(_DefaultValue, GetType(String))
 
             For Each PermanentValue In _PermanentValues
-                Me(PermanentValue.Key) = Converter.ConvertTo(PermanentValue.Value, GetType(String))
+                Me(PermanentValue.Key) = EncryptValue(Converter.ConvertTo(PermanentValue.Value, GetType(String)), _EncryptKey)
             Next
+            _EncryptKey = Nothing
 
             'Apply values and disable initialized flag
             ApplyNewValues()
@@ -333,7 +334,7 @@ Namespace TelroVik.Configuration
                 End If
 
                 'Create event args
-                Dim EventArgs As New OptionValueChangingEventArgs(ValueIndex, _TemporaryValues(ValueIndex), _PermanentValues(ValueIndex))
+                Dim EventArgs As New OptionValueChangingEventArgs(ValueIndex, _TemporaryValues(ValueIndex), value)
 
                 'Raise the temp event (Used to alert our parent OptionSet that a value has been set without alerting users that settings have been changed)
                 OnTemporaryValueChanging(EventArgs)
@@ -567,9 +568,9 @@ Namespace TelroVik.Configuration
             'Has the current value at the given value index from the permanent values collection changed?
             'If we have that temporary value
             If (HasValueAtIndex(ValueIndex)) Then
-                'If the temp value is null, report whether the permanent value is null as well
+                'If the temp value is null, it has changed unless the permanent value is null as well
                 If (_TemporaryValues(ValueIndex) Is Nothing) Then
-                    Return (_PermanentValues(ValueIndex) Is Nothing)
+                    Return (_PermanentValues(ValueIndex) IsNot Nothing)
                 End If
 
                 'If the temp value is not null, then the two are different if they do not have the same value

@@ -449,9 +449,15 @@ Namespace TelroVik.Configuration
             Dim E As [Option]
             E = Me.GetOption(Name)
 
-            ' Remove the Option.
+            ' Remove the Option, which no longer raises events through this set. A removed
+            ' default gives way to a remaining Option.
             E.Parent = Nothing
+            RemoveHandler E.ValueChanged, AddressOf OptionValueChangedReceived
+            RemoveHandler E.ValueChanging, AddressOf OptionValueChangingReceived
+            RemoveHandler E.TemporaryValueChanged, AddressOf OptionTemporaryValueChangedReceived
+            RemoveHandler E.TemporaryValueChanging, AddressOf OptionTemporaryValueChangingReceived
             Me._Options.Remove(Name)
+            If Me._Default Is E Then Me._Default = Me.Options.FirstOrDefault()
         End Sub
 
         ''' <summary>

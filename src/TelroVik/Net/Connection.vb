@@ -32,15 +32,21 @@ Namespace TelroVik.Net
         ' Send queue members.
         Private _SendQueue As String
         ''' <summary>
-        ''' The mutex guards appends to the queue and removal of chunks from it.
+        ''' The mutex guards appends to the queue, removal of chunks from it and _Sending, which
+        ''' is set while a chunk is on its way: one chunk at a time uses the send buffer.
         ''' </summary>
         Private _SendQueueMutex As Mutex
+        Private _Sending As Boolean
         ''' <summary>
-        ''' Wakes one blocked Send once the queue has drained. _SendThreadsWaiting counts Sends
+        ''' Wakes every blocked Send once the queue has drained. _SendThreadsWaiting counts Sends
         ''' between queueing their data and returning.
         ''' </summary>
-        Private _SendingData As AutoResetEvent
+        Private _SendingData As ManualResetEvent
         Private _SendThreadsWaiting As Integer
+        ''' <summary>
+        ''' The failure of an asynchronous send, thrown to the Sends that waited for it.
+        ''' </summary>
+        Private _SendError As SocketException
 
 #End Region
 
@@ -67,7 +73,7 @@ Namespace TelroVik.Net
             ' Instantiate the send queue.
             Me._SendQueue = ""
             Me._SendQueueMutex = New Mutex()
-            Me._SendingData = New AutoResetEvent(False)
+            Me._SendingData = New ManualResetEvent(False)
             Me._SendThreadsWaiting = 0
 
         End Sub
@@ -92,7 +98,7 @@ Namespace TelroVik.Net
             ' Instantiate the send queue.
             Me._SendQueue = ""
             Me._SendQueueMutex = New Mutex()
-            Me._SendingData = New AutoResetEvent(False)
+            Me._SendingData = New ManualResetEvent(False)
             Me._SendThreadsWaiting = 0
 
         End Sub
@@ -145,8 +151,8 @@ Namespace TelroVik.Net
         ''' <param name="Domain">The domain to connect to.</param>
         ''' <param name="Port">The port to connect through.</param>
         Public Sub Connect(ByVal Domain As String, ByVal Port As Integer)
-            ' Get the ip using Dns.GetHostEntry.
-            Me.Connect(Dns.GetHostEntry(Domain).AddressList(0), Port)
+            ' Get the ip using Dns.GetHostEntry; the socket is IPv4, so the first IPv4 address.
+            Me.Connect(Array.Find(Dns.GetHostEntry(Domain).AddressList, Function(Address) Address.AddressFamily = AddressFamily.InterNetwork), Port)
 
         End Sub
 
@@ -220,24 +226,29 @@ Namespace TelroVik.Net
 
             End If
 
+            ' The counter is raised before the data is queued, so the drained queue sets the event.
+            ' Otherwise a blocking Send could wait forever.
+            Interlocked.Increment(Me._SendThreadsWaiting)
+
             ' Add the data to the send queue.
             Me._SendQueueMutex.WaitOne()
             ' Appending under the mutex keeps each string whole. Concurrent Sends go out in the
-            ' order they were appended.
+            ' order they were appended. A chunk already on its way sends the rest when it is done.
             Me._SendQueue &= Data
+            Me._SendingData.Reset()
+            Dim Start As Boolean = Not Me._Sending
+            Me._Sending = True
             Me._SendQueueMutex.ReleaseMutex()
 
             ' Start sending, and wait for it if we are blocking.
-            Me._SendThreadsWaiting += 1
-            ' The counter is raised before SendQueuedData, so a queue that is already empty still
-            ' sets the event. Otherwise a blocking Send could wait forever.
-            Me.SendQueuedData()
+            If Start Then Me.SendQueuedData()
             If Me.Blocking Then
                 ' A blocking Send returns only after the whole queue has drained, including data
                 ' queued by other callers.
                 Me._SendingData.WaitOne()
             End If
-            Me._SendThreadsWaiting -= 1
+            Interlocked.Decrement(Me._SendThreadsWaiting)
+            If Me._SendError IsNot Nothing Then Throw Me._SendError
 
         End Sub
 
@@ -248,15 +259,17 @@ Namespace TelroVik.Net
         Private Sub SendQueuedData()
             ' This runs first on the caller's thread, then from SendComplete after each chunk,
             ' until the queue is empty.
+            Me._SendQueueMutex.WaitOne()
             If Me._SendQueue = "" Then
                 ' Nothing left to send; release the waiting senders.
+                Me._Sending = False
                 If Me._SendThreadsWaiting > 0 Then
                     Me._SendingData.Set()
                 End If
+                Me._SendQueueMutex.ReleaseMutex()
 
             Else
                 ' Take the next chunk off the queue.
-                Me._SendQueueMutex.WaitOne()
                 Dim Chunk As String
                 ' 2500 queued characters go out as chunks of 1024, 1024 and 452 in three BeginSend
                 ' calls.
@@ -276,8 +289,8 @@ Namespace TelroVik.Net
                     Me._SendBuffer(I) = CByte(AscW(Chunk(I)) And &HFF)
                 Next
 
-                ' Begin sending.
-                Me._Connection.BeginSend(Me._SendBuffer, 0, Chunk.Length, SocketFlags.None, New AsyncCallback(AddressOf SendComplete), Nothing)
+                ' Begin sending; the socket goes along, as Disconnect may clear the field meanwhile.
+                Me._Connection.BeginSend(Me._SendBuffer, 0, Chunk.Length, SocketFlags.None, New AsyncCallback(AddressOf SendComplete), Me._Connection)
 
             End If
 
@@ -287,7 +300,17 @@ Namespace TelroVik.Net
         ''' Continues sending once a chunk has been sent.
         ''' </summary>
         Private Sub SendComplete(ByVal Result As IAsyncResult)
-            ' Chains the next chunk, or releases the waiting senders once the queue is empty.
+            ' Chains the next chunk, or releases the waiting senders once the queue is empty. A
+            ' failed send drops the rest of the queue, and its error is thrown to the senders;
+            ' a socket closed meanwhile by Disconnect only drops the queue.
+            Try
+                DirectCast(Result.AsyncState, Socket).EndSend(Result)
+            Catch E As Exception When TypeOf E Is SocketException OrElse TypeOf E Is ObjectDisposedException
+                Me._SendQueueMutex.WaitOne()
+                Me._SendQueue = ""
+                If TypeOf E Is SocketException Then Me._SendError = DirectCast(E, SocketException)
+                Me._SendQueueMutex.ReleaseMutex()
+            End Try
             Me.SendQueuedData()
 
         End Sub

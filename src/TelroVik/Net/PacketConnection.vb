@@ -9,6 +9,7 @@ Namespace TelroVik.Net
         Private _Connection As Connection   'The connection used to send and receive data.
         Private _PacketTerminator As String 'The string used to signal the end of a packet.
         Private _ReceiveBuffer As StringBuilder 'The current buffer of pending received data.
+        Private _PendingData As String = "" 'Received data after the last packet terminator, searched again with the next data.
         Private _AppendTerminator As Boolean 'True if a packet terminator should be added to outgoing data if it is not already there.
         Private _SendNewLine As String 'The string used to signal the end of a line for outgoing data.
         Private _ReceiveNewLine As String 'The string used to signal the end of a line for incoming data.
@@ -206,8 +207,10 @@ Namespace TelroVik.Net
             'Check for disconnection.
             If Data = "" Then Throw New SocketException(10054)
 
-            'Set default data values.
-            Dim PacketData As String = Data
+            'Set default data values. Data left over from before comes first, so a terminator split
+            'across two receives is found.
+            Dim PacketData As String = Me._PendingData & Data
+            Me._PendingData = ""
             Dim SubsequentData As String = ""
             Dim TerminatorIndex As Integer
 
@@ -259,8 +262,8 @@ Namespace TelroVik.Net
 
             Loop
 
-            'Append leftover data (part of the next packet) to a new packet for processing later.
-            If PacketData <> "" Then Me.AppendReceivedData(PacketData)
+            'Keep leftover data (part of the next packet) for processing with the next data.
+            Me._PendingData = PacketData
 
         End Sub
 

@@ -11,16 +11,17 @@ Public Class XmlFile
         _RootTag = RootTag
     End Sub
     Public Sub New(Filename As String)
-        Dim xml As New XmlTextReader(New System.IO.StreamReader(Filename))
-        ' With no resolver, the reader does not fetch external resources such as referenced DTDs.
-        xml.XmlResolver = Nothing
-        ' XmlTag's reader constructor consumes everything up to its matching end tag, so this loop
-        ' only sees top-level elements. If the file has no element, RootTag stays Nothing.
-        While xml.Read
-            If xml.NodeType <> XmlNodeType.Element Then Continue While
-            _RootTag = New XmlTag(xml)
-        End While
-        xml.Close()
+        ' The reader, and the file with it, is closed even when parsing throws.
+        Using xml As New XmlTextReader(New System.IO.StreamReader(Filename))
+            ' With no resolver, the reader does not fetch external resources such as referenced DTDs.
+            xml.XmlResolver = Nothing
+            ' XmlTag's reader constructor consumes everything up to its matching end tag, so this loop
+            ' only sees top-level elements. If the file has no element, RootTag stays Nothing.
+            While xml.Read
+                If xml.NodeType <> XmlNodeType.Element Then Continue While
+                _RootTag = New XmlTag(xml)
+            End While
+        End Using
     End Sub
 #End Region
 
@@ -36,13 +37,13 @@ Public Class XmlFile
     Public Sub Save(Filename As String)
         ' RootTag must be set before saving. The file is overwritten and indented with one tab per
         ' level.
-        Dim xml As New XmlTextWriter(New System.IO.StreamWriter(Filename))
-        xml.Formatting = System.Xml.Formatting.Indented
-        xml.IndentChar = ControlChars.Tab
-        xml.Indentation = 1
-        xml.WriteStartDocument()
-        _RootTag.Save(xml)
-        xml.Close()
+        Using xml As New XmlTextWriter(New System.IO.StreamWriter(Filename))
+            xml.Formatting = System.Xml.Formatting.Indented
+            xml.IndentChar = ControlChars.Tab
+            xml.Indentation = 1
+            xml.WriteStartDocument()
+            _RootTag.Save(xml)
+        End Using
     End Sub
 #End Region
 
@@ -97,7 +98,7 @@ Public Class XmlTag
         While Not EmptyTag
             XmlStream.Read()
             Select Case XmlStream.NodeType
-                Case XmlNodeType.Text : _Text = XmlStream.Value
+                Case XmlNodeType.Text, XmlNodeType.CDATA : _Text = XmlStream.Value
                 Case XmlNodeType.Element : _Children.Add(New XmlTag(XmlStream))
                 ' Nested children with the same name are consumed by their own recursive call, so
                 ' the first matching end tag seen here belongs to this element.

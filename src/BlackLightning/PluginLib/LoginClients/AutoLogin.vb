@@ -164,6 +164,7 @@ Namespace BlackLightning.PluginLib.LoginClients
                 Authenticate(_Username, sEnc)
             Catch ex As System.Security.Authentication.AuthenticationException
                 SetStatus("Error: " & ex.Message)
+                Disconnect()
                 Return
             End Try
 
@@ -193,6 +194,7 @@ Namespace BlackLightning.PluginLib.LoginClients
 
                 If sGameName Is Nothing Then
                     SetStatus("Unrecognized game code: " & _GameCode)
+                    Disconnect()
                     Return
                 End If
             End If
@@ -226,6 +228,7 @@ Namespace BlackLightning.PluginLib.LoginClients
 
                 If sCharName Is Nothing Then
                     SetStatus("Unrecognized character code: " & _CharCode)
+                    Disconnect()
                     Return
                 End If
             End If

@@ -687,13 +687,16 @@ Namespace BlackLightning.PluginLib.LoginClients
 
     ''' <summary>
     ''' Every keystroke writes the option, so credentials are stored while typing.
-    ''' HandleMessage_Unloaded clears them later if Remember is off.
+    ''' HandleMessage_Unloaded clears them later if Remember is off. Changed credentials are
+    ''' authenticated again, so the game list of the old ones is dropped.
     ''' </summary>
     Private Sub txtUsername_TextChanged(ByVal Sender As Object, ByVal e As System.EventArgs)
       Me.ChangeOptionValue(UsernameOptionName, Me.txtUsername.Text)
+      _Games = Nothing
     End Sub
     Private Sub txtPassword_TextChanged(ByVal Sender As Object, ByVal e As System.EventArgs)
       Me.ChangeOptionValue(PasswordOptionName, Me.txtPassword.Text)
+      _Games = Nothing
     End Sub
 
     ''' <summary>
@@ -731,8 +734,9 @@ Namespace BlackLightning.PluginLib.LoginClients
     Private Sub Next_Login()
       Me.ChangeState(State.Login, False, False)
 
-      ' A cached game list is reused only while the connection is still open, for example after
-      ' Back from the game page. Otherwise the whole login sequence runs again.
+      ' A cached game list is reused only while the connection is still open and the credentials
+      ' are the same, for example after Back from the game page. Otherwise the whole login
+      ' sequence runs again.
       If _Games IsNot Nothing AndAlso Me.Connected Then
         Me.ChangeState(State.Game, True, True)
       Else
@@ -769,6 +773,7 @@ Namespace BlackLightning.PluginLib.LoginClients
 
         Me.SetStatus("Retrieving game list...")
         _Games = Me.GetGameList()
+        _Chars = Nothing
         ' Each game costs two more server round trips. The status bar names the game being looked
         ' up.
         For Each game As GameInfo In _Games
@@ -830,9 +835,9 @@ Namespace BlackLightning.PluginLib.LoginClients
     Private Sub Next_Game()
       Me.ChangeState(State.Game, False, False)
 
-      ' The character list is reused only while still connected. Moving from the character page
-      ' back to the game page and forward again shows the cached list.
-      If _Chars IsNot Nothing AndAlso Me.Connected Then
+      ' The character list is reused only while still connected and for the same game. Moving
+      ' from the character page back to the game page and forward again shows the cached list.
+      If _Chars IsNot Nothing AndAlso Me.Connected AndAlso Me.lsvGames.SelectedItems.Count > 0 AndAlso Me.lsvGames.SelectedItems(0).Text = _SelectedGame.Code Then
         Me.ChangeState(State.Character, True, True)
       Else
         If Me.lsvGames.SelectedItems.Count = 0 Then

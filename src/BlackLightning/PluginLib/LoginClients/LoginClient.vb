@@ -585,7 +585,7 @@ Public MustInherit Class LoginClient
 
     Dim Data As Dictionary(Of String, String) = New Dictionary(Of String, String)(Result.Length - 5)
     For I As Integer = 5 To Result.Length - 1
-      Dim Temp() As String = Result(I).Split("="c)
+      Dim Temp() As String = Result(I).Split(New Char() {"="c}, 2)
       Data.Add(Temp(0), Temp(1))
     Next
 

@@ -16,7 +16,7 @@ Namespace BlackLightning.PluginLib.LoginClients
             Dim contents As String = Reader.ReadToEnd
             Reader.Close()
 
-            Return New SalFile(File.Name.Replace(File.Extension, ""), contents)
+            Return New SalFile(Path.GetFileNameWithoutExtension(File.Name), contents)
         End Function
         ''' <summary>
         ''' A field left as Nothing means its key was absent: integers read as 0 and strings as

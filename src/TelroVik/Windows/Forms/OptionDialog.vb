@@ -117,8 +117,8 @@ Partial Public Class OptionDialog
         If btnNew.DropDown.Items.Count = 1 Then btnNew.Tag = Base
     End Sub
     Public Sub ApplyAllNewValues()
-        ' A disabled Apply button means nothing is pending, so there is nothing to do.
-        If Not btnApply.Enabled Then Return
+        ' With no change at any level, nothing is pending, so there is nothing to do.
+        If Not _IndexNames.Keys.Any(Function(Index) _RootSet.HasValueChanged(Index)) Then Return
         ' Suppresses RefreshApplyEnabled while per-option change events fire during the bulk
         ' apply. It is refreshed once at the end.
         _ApplyingAll = True
@@ -128,7 +128,7 @@ Partial Public Class OptionDialog
         RefreshApplyEnabled()
     End Sub
     Public Sub CancelAllNewValues()
-        If Not btnApply.Enabled Then Return
+        If Not _IndexNames.Keys.Any(Function(Index) _RootSet.HasValueChanged(Index)) Then Return
         _ApplyingAll = True
         _RootSet.CancelNewValues()
         _ApplyingAll = False
@@ -306,16 +306,17 @@ Partial Public Class OptionDialog
         tn.Nodes.Add(NewNode)
         tn.ExpandAll()
         tos.AddOptionSet(NewSet)
-        ' The new set goes last. OrderIndex is 1-based and equals the child count after adding.
-        NewSet.OrderIndex = tn.Nodes.Count
+        ' The new set goes last, after hidden ones too. OrderIndex is 1-based and equals the child
+        ' count after adding.
+        NewSet.OrderIndex = tos.Children.Count
         ' Wiring the new set lets its edits update the Apply button.
         WireEvents(NewSet, True)
         SelectNode(NewNode)
         trvOptionSets.Refresh()
     End Sub
     Private Sub btnDelete_Click(ByVal Sender As System.Object, ByVal e As System.EventArgs)
-        ' The root set cannot be removed.
-        If trvOptionSets.SelectedNode Is trvOptionSets.TopNode Then Return
+        ' The root set, the one node without a parent, cannot be removed.
+        If trvOptionSets.SelectedNode.Parent Is Nothing Then Return
         Dim tn As TreeNode = trvOptionSets.SelectedNode
         Dim parent As TreeNode = tn.Parent
         Dim res As DialogResult = MessageBox.Show(Me, "Are you sure you want to permanently remove the '" & tn.Text & "' option from the menu?", _
@@ -325,6 +326,7 @@ Partial Public Class OptionDialog
         Dim [to] As OptionSet = TryCast(tn.Tag, OptionSet)
         Dim pa As OptionSet = TryCast(parent.Tag, OptionSet)
         pa.RemoveOptionSet([to].Name)
+        WireEvents([to], False)
         ' Renumber the remaining children 1..n so no gap is left: 1, 2, 3 with 2 removed become 1,
         ' 2.
         Dim i As Integer = 1

@@ -59,8 +59,9 @@ Namespace BlackLightning.PluginLib.Modules.Packets
 
                 While E IsNot Nothing
                     ' NewLine is folded to LF first, so splitting on LF gives one trace entry per
-                    ' element.
-                    Dim StackTrace As String = E.StackTrace.Replace(Environment.NewLine, vbLf)
+                    ' element. An exception that was never thrown has no trace; its method then
+                    ' reads as Unknown, like its location.
+                    Dim StackTrace As String = If(E.StackTrace, "  at Unknown").Replace(Environment.NewLine, vbLf)
                     Dim StackLines As String() = StackTrace.Split(New Char() {vbLf})
                     Dim iLocation As Integer = 0
 

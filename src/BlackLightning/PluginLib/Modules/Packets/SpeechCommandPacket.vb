@@ -366,7 +366,7 @@ Namespace BlackLightning.PluginLib.Modules.Packets
             End If
 
             ' NewLine is folded to LF before every regex test in this method, so patterns see one
-            ' character per line break.
+            ' character per line break. A modifier that the packet lacks matches no regex.
             If _TextRegex IsNot Nothing AndAlso Not _TextRegex.IsMatch(BLP.Text.Replace(Environment.NewLine, vbLf)) Then
                 Return False
             End If
@@ -378,7 +378,7 @@ Namespace BlackLightning.PluginLib.Modules.Packets
                 Return False
             End If
 
-            If _TargetRegex IsNot Nothing AndAlso Not _TargetRegex.IsMatch(BLP.Target.Replace(Environment.NewLine, vbLf)) Then
+            If _TargetRegex IsNot Nothing AndAlso (BLP.Target Is Nothing OrElse Not _TargetRegex.IsMatch(BLP.Target.Replace(Environment.NewLine, vbLf))) Then
                 Return False
             End If
 
@@ -386,7 +386,7 @@ Namespace BlackLightning.PluginLib.Modules.Packets
                 Return False
             End If
 
-            If _ToneRegex IsNot Nothing AndAlso Not _ToneRegex.IsMatch(BLP.Tone.Replace(Environment.NewLine, vbLf)) Then
+            If _ToneRegex IsNot Nothing AndAlso (BLP.Tone Is Nothing OrElse Not _ToneRegex.IsMatch(BLP.Tone.Replace(Environment.NewLine, vbLf))) Then
                 Return False
             End If
 
@@ -394,7 +394,7 @@ Namespace BlackLightning.PluginLib.Modules.Packets
                 Return False
             End If
 
-            If _StyleRegex IsNot Nothing AndAlso Not _StyleRegex.IsMatch(BLP.Style.Replace(Environment.NewLine, vbLf)) Then
+            If _StyleRegex IsNot Nothing AndAlso (BLP.Style Is Nothing OrElse Not _StyleRegex.IsMatch(BLP.Style.Replace(Environment.NewLine, vbLf))) Then
                 Return False
             End If
 
@@ -402,7 +402,7 @@ Namespace BlackLightning.PluginLib.Modules.Packets
                 Return False
             End If
 
-            If _LanguageRegex IsNot Nothing AndAlso Not _LanguageRegex.IsMatch(BLP.Language.Replace(Environment.NewLine, vbLf)) Then
+            If _LanguageRegex IsNot Nothing AndAlso (BLP.Language Is Nothing OrElse Not _LanguageRegex.IsMatch(BLP.Language.Replace(Environment.NewLine, vbLf))) Then
                 Return False
             End If
 
@@ -410,7 +410,7 @@ Namespace BlackLightning.PluginLib.Modules.Packets
                 Return False
             End If
 
-            If _ThrowRegex IsNot Nothing AndAlso Not _ThrowRegex.IsMatch(BLP.Throw.Replace(Environment.NewLine, vbLf)) Then
+            If _ThrowRegex IsNot Nothing AndAlso (BLP.Throw Is Nothing OrElse Not _ThrowRegex.IsMatch(BLP.Throw.Replace(Environment.NewLine, vbLf))) Then
                 Return False
             End If
 

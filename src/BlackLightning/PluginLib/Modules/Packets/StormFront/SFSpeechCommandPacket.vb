@@ -56,32 +56,32 @@ Namespace BlackLightning.PluginLib.Modules.Packets.StormFront
                 Dim piece As String = pieces(i)
 
                 ' A target may be written "::name", "@name" or "{name}". After each modifier,
-                ' sCommand drops that word and the space after it. For example, "<c>say @bob
-                ' :quietly hi there" gives target "bob", tone "quietly", text "hi there".
+                ' sCommand drops that word and the space after it, if any. For example, "<c>say
+                ' @bob :quietly hi there" gives target "bob", tone "quietly", text "hi there".
                 If sTarget Is Nothing AndAlso piece.Length > 2 AndAlso piece.StartsWith("::") Then
                     sTarget = piece.Substring(2)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sTarget Is Nothing AndAlso piece.Length > 1 AndAlso piece.StartsWith("@"c) Then
                     sTarget = piece.Substring(1)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sTarget Is Nothing AndAlso piece.Length > 2 AndAlso piece.StartsWith("{"c) AndAlso piece.EndsWith("}"c) Then
                     sTarget = piece.Substring(1, piece.Length - 2)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sTone Is Nothing AndAlso piece.Length > 1 AndAlso piece.StartsWith(":"c) Then
                     sTone = piece.Substring(1)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sStyle Is Nothing AndAlso piece.Length > 1 AndAlso piece.StartsWith("="c) Then
                     sStyle = piece.Substring(1)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sLanguage Is Nothing AndAlso piece.Length > 1 AndAlso piece.StartsWith("~"c) Then
                     sLanguage = piece.Substring(1)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sThrow Is Nothing AndAlso piece.Length > 1 AndAlso piece.StartsWith("]"c) Then
                     sThrow = piece.Substring(1)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 ElseIf sThrow Is Nothing AndAlso piece.Length > 2 AndAlso piece.StartsWith("["c) AndAlso piece.EndsWith("]"c) Then
                     sThrow = piece.Substring(1, piece.Length - 2)
-                    sCommand = sCommand.Substring(piece.Length + 1)
+                    sCommand = Mid(sCommand, piece.Length + 2)
                 Else
                     Exit While
                 End If
