@@ -76,11 +76,11 @@ Public Class Timers
                     Me.SendToFrontEnd(TimerUsage)
                 Else
                     Dim ID As Integer
-                    ' Only FormatException is caught. A value outside the Integer range, such as
-                    ' "3000000000", raises OverflowException, which is not handled here.
+                    ' A value that is no number, or one outside the Integer range such as
+                    ' "3000000000", is reported as invalid.
                     Try
                         ID = Integer.Parse(AsCommand.Arguments(1))
-                    Catch ex As FormatException
+                    Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                         Me.SendToFrontEnd("Invalid ID value: " + AsCommand.Arguments(1))
                         Exit Sub
                     End Try
@@ -88,7 +88,7 @@ Public Class Timers
                     Dim Repeat As Integer
                     Try
                         Repeat = Integer.Parse(AsCommand.Arguments(2))
-                    Catch ex As FormatException
+                    Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                         Me.SendToFrontEnd("Invalid repeat value: " + AsCommand.Arguments(2))
                         Exit Sub
                     End Try
@@ -96,7 +96,7 @@ Public Class Timers
                     Dim Interval As Integer
                     Try
                         Interval = Integer.Parse(AsCommand.Arguments(3))
-                    Catch ex As FormatException
+                    Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                         Me.SendToFrontEnd("Invalid interval value: " + AsCommand.Arguments(3))
                         Exit Sub
                     End Try
@@ -108,7 +108,7 @@ Public Class Timers
                             ' Example: "create 1 3 1000 500" sets the first expiry 500 ms from
                             ' now. A negative offset gives a time in the past.
                             FirstTime = DateTime.Now + TimeSpan.FromMilliseconds(CDbl(Offset))
-                        Catch ex As FormatException
+                        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                             Me.SendToFrontEnd("Invalid offset value: " + AsCommand.Arguments(4))
                             Exit Sub
                         End Try
@@ -124,7 +124,7 @@ Public Class Timers
                     Dim ID As Integer
                     Try
                         ID = Integer.Parse(AsCommand.Arguments(1))
-                    Catch ex As FormatException
+                    Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                         Me.SendToFrontEnd("Invalid ID value: " + AsCommand.Arguments(1))
                         Exit Sub
                     End Try
