@@ -11,7 +11,6 @@ Imports Microsoft.Win32
 Imports TelroVik
 Imports TelroVik.Configuration
 Imports TelroVik.Net
-Imports TelroVik.SimpleStacks
 Imports BlackLightning.PluginLib.LoginClients
 
 Namespace BlackLightning

@@ -1,7 +1,5 @@
 Imports System.Windows.Forms
 
-Imports BlackLightning.TinyLib
-
 Namespace BlackLightning.PluginLib.LoginClients
   Partial Friend Class BLSGE
     Inherits LoginClient

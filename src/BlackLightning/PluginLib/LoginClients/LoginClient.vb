@@ -1,5 +1,4 @@
 Imports BlackLightning.PluginLib
-Imports BlackLightning.Xml
 Imports TelroVik.Net
 Imports System.ComponentModel
 Imports System.Security.Authentication
