@@ -41,9 +41,9 @@ Friend Class BlackLightning
   Private Const LauncherPathOptionCategory As String = "System Integration"
   Private Const LauncherPathOptionDescription As String = "The full path and filename of the Simutronics Launcher on your system."
   Private Const DefaultLoginClientOptionName As String = "Default Login Client"
-  Private Const DefaultLoginClientOptionDefault As String = AutoLoginClientPlugin & "." & BLSGEType
+  Private Const DefaultLoginClientOptionDefault As String = BLSGEPlugin & "." & BLSGEType
   Private Const DefaultLoginClientOptionCategory As String = "Login Settings"
-  Private Const DefaultLoginClientOptionDescription As String = "The login client to use by default, specified in the form '<plugin>.<name>' without the quotes.  '" & AutoLoginClientPlugin & "." & BLSGEType & "' is the default value."
+  Private Const DefaultLoginClientOptionDescription As String = "The login client to use by default, specified in the form '<plugin>.<name>' without the quotes.  '" & BLSGEPlugin & "." & BLSGEType & "' is the default value."
   Private Const NextToolOptionName As String = "Next Tool"
   Private Shared ReadOnly NextToolOptionTypeEditor As Type = Nothing
   Private Const NextToolOptionDefault As String = ""
@@ -355,7 +355,7 @@ Friend Class BlackLightning
   End Sub 'Reconnect
 
   Public Sub ShowLoginClientOptions()
-    Dim Registry As New EnvironmentPermission(PermissionState.Unrestricted)
+    Dim Permission As New EnvironmentPermission(PermissionState.Unrestricted)
     Dim DialogOptions As New TelroVik.Windows.Forms.OptionDialog
     DialogOptions.RootOptionSet = _Options
     DialogOptions.Icon = My.Resources.BlackLightningIcon
@@ -363,7 +363,7 @@ Friend Class BlackLightning
     DialogOptions.Sorter = New OptionSetNameSorter
     ' MachineName and UserName demand EnvironmentPermission, so it is asserted just for these
     ' reads. It is reverted before the dialog shows, so dialog code never runs under the assert.
-    Registry.Assert()
+    Permission.Assert()
     DialogOptions.ValueIndexNames.Add(GlobalOptionValueIndex, "Computer: " & System.Environment.MachineName)
     DialogOptions.ValueIndexNames.Add(UserOptionValueIndex, "User: " & System.Environment.UserName)
     System.Security.CodeAccessPermission.RevertAssert()
@@ -371,7 +371,7 @@ Friend Class BlackLightning
   End Sub 'ShowLoginClientOptions
 
   Public Sub ShowPluginOptions()
-    Dim Registry As New EnvironmentPermission(PermissionState.Unrestricted)
+    Dim Permission As New EnvironmentPermission(PermissionState.Unrestricted)
     Dim DialogOptions As New TelroVik.Windows.Forms.OptionDialog
     DialogOptions.RootOptionSet = _Options
     DialogOptions.Icon = My.Resources.BlackLightningIcon
@@ -379,7 +379,7 @@ Friend Class BlackLightning
     DialogOptions.Sorter = New OptionSetNameSorter
     ' Same assert as in ShowLoginClientOptions. This dialog also labels the character column, so
     ' _SalFile must already be set.
-    Registry.Assert()
+    Permission.Assert()
     DialogOptions.ValueIndexNames.Add(GlobalOptionValueIndex, "Computer: " & System.Environment.MachineName)
     DialogOptions.ValueIndexNames.Add(UserOptionValueIndex, "User: " & System.Environment.UserName)
     DialogOptions.ValueIndexNames.Add(CharacterOptionValueIndex, "Character: " & _SalFile.Character)
@@ -610,9 +610,9 @@ Friend Class BlackLightning
       Dim MBResult As DialogResult = MessageBox.Show("Black Lightning was unable to load the login client: " & PluginName & "." & ClientName & ControlChars.Lf & _
                                                      "Would you like to load BLSGE instead?" & ControlChars.Lf & ControlChars.Lf & _
                                                      "Click Yes to use BLSGE or No to exit Black Lightning.", "Load Error", MessageBoxButtons.YesNo, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1)
-      ' Yes retries with BLSGE from the same plugin, passing the same arguments.
+      ' Yes retries with BLSGE, passing the same arguments.
       If MBResult = DialogResult.Yes Then _
-        Return Login(AutoLoginClientPlugin, BLSGEType, Args) _
+        Return Login(BLSGEPlugin, BLSGEType, Args) _
         Else Return Nothing
     End Try
 
@@ -638,7 +638,7 @@ Friend Class BlackLightning
                                                      "Would you like to load BLSGE instead?" & ControlChars.Lf & ControlChars.Lf & _
                                                      "Click Yes to use BLSGE or No to exit Black Lightning.", "Load Error", MessageBoxButtons.YesNo, MessageBoxIcon.Hand, MessageBoxDefaultButton.Button1)
       If MBResult = DialogResult.Yes Then _
-        Return Login(AutoLoginClientPlugin, BLSGEType, Args) _
+        Return Login(BLSGEPlugin, BLSGEType, Args) _
         Else Return Nothing
     End Try
 
