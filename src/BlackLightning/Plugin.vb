@@ -67,8 +67,8 @@ Namespace BlackLightning
             ' Options must be stored before CreateAppDomain, which reads the networking option
             ' from them. The network grant is fixed when the domain is created, so a changed
             ' option applies only on the next load.
-            _Options.IconIndex = 2
-            _Options.SelectedIconIndex = 2
+            _Options.IconIndex = BlackLightning.FileIconIndex
+            _Options.SelectedIconIndex = BlackLightning.FileIconIndex
             AddHandler _Options.OptionValueChanged, AddressOf OptionValueChanged
 
             'Create domain
@@ -214,15 +214,11 @@ Namespace BlackLightning
         Public ReadOnly Property ReceiveInternalOptionUpdates As Boolean
             Get
                 Dim PropertyValue As Object = Me.GetProperty(PluginLib.Modules.PluginProperty.ReceiveInternalOptionUpdates)
-                Dim Value As Nullable(Of Boolean) = Nothing
                 ' Any value that is not a Boolean, including Nothing, counts as False.
                 If TypeOf PropertyValue Is Boolean Then
-                    Value = DirectCast(PropertyValue, Boolean)
-                End If
-                If (Not Value.HasValue) Then
-                    Return False
+                    Return DirectCast(PropertyValue, Boolean)
                 Else
-                    Return Value.Value
+                    Return False
                 End If
             End Get
         End Property
@@ -260,7 +256,7 @@ Namespace BlackLightning
                 ' missing and initializes it as a Boolean defaulting to False in the reserved
                 ' category.
                 With _Options.GetOrCreateOption(AllowOnNetworkOptionName)
-                    .Initialize(New OptionInitializer(GetType(Boolean), False, AllowOnNetworkOptionDescription, OptionCategory, 2, 1, 0))
+                    .Initialize(New OptionInitializer(GetType(Boolean), False, AllowOnNetworkOptionDescription, OptionCategory, BlackLightning.GlobalOptionValueIndex, BlackLightning.UserOptionValueIndex, BlackLightning.CharacterOptionValueIndex))
                 End With
             End If
         End Sub
@@ -289,24 +285,24 @@ Namespace BlackLightning
                 Throw New LoadException("The module '" & Name & "' is already loaded from plugin: " & Me.Name)
             End If
 
-            Dim Mod2 As [Module]
+            Dim LoadedModule As [Module]
             Try
                 ' Any failure, including a module constructor exception, surfaces as LoadException
                 ' and nothing is registered.
-                Mod2 = New [Module](Me, Me._Proxy.LoadModule(Name))
+                LoadedModule = New [Module](Me, Me._Proxy.LoadModule(Name))
             Catch ex As Exception
                 Throw New LoadException("Unable to load module '" & Name & "' from plugin: " & Me.Name, ex)
             End Try
 
-            AddHandler Mod2.SendMessage, AddressOf MessageReceived_Module
-            AddHandler Mod2.SendPacket, AddressOf PacketReceived_Module
+            AddHandler LoadedModule.SendMessage, AddressOf MessageReceived_Module
+            AddHandler LoadedModule.SendPacket, AddressOf PacketReceived_Module
             ' Handlers and the dictionary entry are in place before the load message, so output
             ' during load is forwarded. LoadMessage must not be Nothing.
-            Me._Modules.Add(Mod2.Name, Mod2)
+            Me._Modules.Add(LoadedModule.Name, LoadedModule)
 
             'Set up data folder and send Load event
             LoadMessage.DataFolder = _Folder
-            Mod2.HandleMessage(LoadMessage)
+            LoadedModule.HandleMessage(LoadMessage)
         End Sub
 
         ''' Sends an UnloadedMessage, removes the Module's event handlers, and unloads the module from the proxy object.
@@ -449,7 +445,7 @@ Namespace BlackLightning
                 Me.HandleMessage(New ErrorMessage(Message, New InvalidOperationException("The category '" & OptionCategory & "' is reserved for internal use.")))
             Else
                 With _Options.GetOrCreateOption(Message.Name)
-                    .Initialize(Message.GetInitializer(New Integer() {2, 1, 0}))
+                    .Initialize(Message.GetInitializer(New Integer() {BlackLightning.GlobalOptionValueIndex, BlackLightning.UserOptionValueIndex, BlackLightning.CharacterOptionValueIndex}))
                 End With
             End If
         End Sub
@@ -501,11 +497,11 @@ Namespace BlackLightning
 #End Region
 
         Private Sub OptionValueChanged(ByVal Sender As Object, ByVal e As TelroVik.Configuration.OptionValueChangedEventArgs)
-            Dim Option2 As TelroVik.Configuration.Option = TryCast(Sender, TelroVik.Configuration.Option)
+            Dim ChangedOption As TelroVik.Configuration.Option = TryCast(Sender, TelroVik.Configuration.Option)
             ' Changes at any index other than LowestValueIndex are ignored.
-            If e.ValueIndex <> Option2.LowestValueIndex Then Exit Sub
+            If e.ValueIndex <> ChangedOption.LowestValueIndex Then Exit Sub
 
-            If Option2.Category = OptionCategory Then
+            If ChangedOption.Category = OptionCategory Then
                 ' Internal options reach the plugin only if it opts in through
                 ' ReceiveInternalOptionUpdates, which asks the plugin on every change.
                 If Not Me.ReceiveInternalOptionUpdates Then
@@ -513,7 +509,7 @@ Namespace BlackLightning
                 End If
             End If
 
-            Me.HandleMessage(New OptionValueChangedMessage(Option2.Name, e.OldValue, e.NewValue))
+            Me.HandleMessage(New OptionValueChangedMessage(ChangedOption.Name, e.OldValue, e.NewValue))
         End Sub
     End Class
 
