@@ -1,6 +1,3 @@
-Namespace BlackLightning.PluginLib
-End Namespace
-
 Namespace BlackLightning.PluginLib.Modules
 	''' <summary>Associates one of more classes as plugins containing one or more modules of various types</summary>
 	<AttributeUsage(AttributeTargets.Assembly, AllowMultiple:=True)>

@@ -152,8 +152,8 @@ Namespace BlackLightning.PluginLib.Modules
 		Public Overridable Function StaticMatch(ByVal Packet As BLPacket) As Boolean
 			' Only criteria that do not depend on the raw input are checked here; input matching
 			' is in DynamicMatch.
-			If (Source IsNot Nothing AndAlso Packet.Source <> CType(Source, Program?)) Then Return False
-			If (Destination IsNot Nothing AndAlso Packet.Destination <> CType(Destination, Program?)) Then Return False
+			If (Source IsNot Nothing AndAlso Packet.Source <> Source) Then Return False
+			If (Destination IsNot Nothing AndAlso Packet.Destination <> Destination) Then Return False
 			' Both time bounds are inclusive, so a packet created exactly at StartTime or at
 			' EndTime passes.
 			If (_StartTime IsNot Nothing AndAlso Packet.CreationTime < _StartTime) Then Return False

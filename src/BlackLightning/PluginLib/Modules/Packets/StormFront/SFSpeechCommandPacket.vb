@@ -50,8 +50,6 @@ Namespace BlackLightning.PluginLib.Modules.Packets.StormFront
             Dim pieces As String() = sCommand.Split(New Char() {" "c})
             Dim i As Integer = 0
 
-            i = 0
-
             While i < pieces.Length
                 Dim piece As String = pieces(i)
 
