@@ -901,8 +901,9 @@ Namespace BlackLightning.PluginLib.LoginClients
       End If
 
       ' Column 0 of lsvChars holds the character name and column 1 holds the code. This follows
-      ' from the column order at 474 and the {Value, Key} item built at 776. Reordering either one
-      ' swaps the name and the code passed to GetSalFile.
+      ' from the column order in InitializeControls and the {Value, Key} item built in
+      ' PopulateCharacterList. Reordering either one swaps the name and the code passed to
+      ' GetSalFile.
       Dim charName As String = Me.lsvChars.SelectedItems(0).SubItems(0).Text
 
       _SelectedChar = Me.lsvChars.SelectedItems(0).SubItems(1).Text
