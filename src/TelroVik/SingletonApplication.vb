@@ -138,7 +138,7 @@ Private Sub SetupMainInstance(Args As String())
     ' SingleCall creates a new listener for every remote call. The listener keeps no state and
     ' only forwards to this module.
     RemotingConfiguration.RegisterWellKnownServiceType( _
-        GetType(SingletonApplicationListener), "SingletonApplicationListener", _
+        GetType(SingletonApplicationListener), SingletonApplicationListener.URI, _
         WellKnownObjectMode.SingleCall)
 
     ' Call the OnApplicationInstanceStart with the initial arguments
@@ -159,7 +159,7 @@ End Sub
 
 Private Sub DeferToMainInstance(Args As String())
     ' Register the known type within this process
-    Dim uri As String = "ipc://" & _CommonName & "/SingletonApplicationListener"
+    Dim uri As String = "ipc://" & _CommonName & "/" & SingletonApplicationListener.URI
     RemotingConfiguration.RegisterWellKnownClientType( _
         GetType(SingletonApplicationListener), uri)
     Dim listener As SingletonApplicationListener = DirectCast( _

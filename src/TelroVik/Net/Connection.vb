@@ -63,11 +63,10 @@ Namespace TelroVik.Net
                 )
 
             ' Instantiate the buffers.
-            Me._SendBuffer = New Byte(0 To 1024 - 1) {}
-            ' The 1024-byte buffers match SendBufferSize and ReceiveBufferSize, and the chunking
-            ' in SendQueuedData relies on that size.
+            Me._SendBuffer = New Byte(0 To SendBufferSize - 1) {}
+            ' The chunking in SendQueuedData relies on the send buffer's size.
             Me._SendBuffer.Initialize()
-            Me._ReceiveBuffer = New Byte(0 To 1024 - 1) {}
+            Me._ReceiveBuffer = New Byte(0 To ReceiveBufferSize - 1) {}
             Me._ReceiveBuffer.Initialize()
 
             ' Instantiate the send queue.
@@ -88,11 +87,11 @@ Namespace TelroVik.Net
             Me._Connection = Socket
 
             ' Instantiate the buffers.
-            Me._SendBuffer = New Byte(0 To 1024 - 1) {}
+            Me._SendBuffer = New Byte(0 To SendBufferSize - 1) {}
             ' The given socket is kept as it is, including its blocking mode; Accept builds
             ' connections this way.
             Me._SendBuffer.Initialize()
-            Me._ReceiveBuffer = New Byte(0 To 1024 - 1) {}
+            Me._ReceiveBuffer = New Byte(0 To ReceiveBufferSize - 1) {}
             Me._ReceiveBuffer.Initialize()
 
             ' Instantiate the send queue.
@@ -222,7 +221,7 @@ Namespace TelroVik.Net
             If Not Me.Connected Then
                 ' Throw a new exception.  The connection has
                 ' no additional data when thrown here.
-                Throw New SocketException(10057)
+                Throw New SocketException(SocketError.NotConnected)
 
             End If
 
@@ -274,8 +273,8 @@ Namespace TelroVik.Net
                 ' 2500 queued characters go out as chunks of 1024, 1024 and 452 in three BeginSend
                 ' calls.
                 If Me._SendQueue.Length > Me._SendBuffer.Length Then
-                    Chunk = Me._SendQueue.Substring(0, 1024)
-                    Me._SendQueue = Me._SendQueue.Substring(1024)
+                    Chunk = Me._SendQueue.Substring(0, SendBufferSize)
+                    Me._SendQueue = Me._SendQueue.Substring(SendBufferSize)
                 Else
                     Chunk = Me._SendQueue
                     Me._SendQueue = ""

@@ -205,7 +205,7 @@ Namespace TelroVik.Net
         Private Sub ProcessReceivedData(ByVal Data As String)
 
             'Check for disconnection.
-            If Data = "" Then Throw New SocketException(10054)
+            If Data = "" Then Throw New SocketException(SocketError.ConnectionReset)
 
             'Set default data values. Data left over from before comes first, so a terminator split
             'across two receives is found.
