@@ -109,7 +109,7 @@ Namespace TelroVik.Net
         ''' to construct members of their type.</remarks>
         Public Sub New(ByVal P As RawPacket)
             ' Copy the parent's contents.
-            MyBase.New(CType(P, Packet))
+            MyBase.New(P)
 
             ' Copy our contents.
             Me._Data = P._Data

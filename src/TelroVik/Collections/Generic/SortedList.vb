@@ -11,7 +11,6 @@ Public Class SortedList(Of T As IComparable(Of T))
     ''' </summary>
     Public Overloads Sub Add(ByVal Value As T)
         Dim loc As Integer = 0
-        loc = 0
         While loc < Me.Count
             If Me(loc).CompareTo(Value) >= 0 Then
                 Exit While
