@@ -72,10 +72,10 @@ Namespace TelroVik.Configuration
                 '(Corresponds to encryption phase except this obviously decrypts)
                 Dim RijndaelManaged As New RijndaelManaged
                 RijndaelManaged.BlockSize = 256
-                Dim Encryptor As ICryptoTransform = RijndaelManaged.CreateDecryptor(New MD5CryptoServiceProvider().ComputeHash(StringToBytes(Key)), New SHA256Managed().ComputeHash(StringToBytes(Key)))
+                Dim Decryptor As ICryptoTransform = RijndaelManaged.CreateDecryptor(New MD5CryptoServiceProvider().ComputeHash(StringToBytes(Key)), New SHA256Managed().ComputeHash(StringToBytes(Key)))
 
                 'Convert encrypted string to decrypted string
-                Value = CryptoValue(Value, Encryptor)
+                Value = CryptoValue(Value, Decryptor)
 
                 'Cleanup cryptography components and done
                 RijndaelManaged.Clear()

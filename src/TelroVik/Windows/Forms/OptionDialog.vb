@@ -227,9 +227,9 @@ Partial Public Class OptionDialog
             RemoveHandler OS.OptionValueChanged, AddressOf OptionSet_OptionValueChanged
             RemoveHandler OS.OptionTemporaryValueChanged, AddressOf OptionSet_OptionTemporaryValueChanged
         End If
-        For Each set0 As TelroVik.Configuration.OptionSet In OS.Children
-            WireEvents(set0, Yes)
-        Next set0
+        For Each Child As TelroVik.Configuration.OptionSet In OS.Children
+            WireEvents(Child, Yes)
+        Next Child
     End Sub
     Private Sub SelectNode(ByVal Node As TreeNode)
         trvOptionSets.SelectedNode = Node
@@ -254,15 +254,15 @@ Partial Public Class OptionDialog
             tn.SelectedImageIndex = OS.SelectedIconIndex
         End If
 
-        For Each os0 As TelroVik.Configuration.OptionSet In OS.GetSortedChildren(_Sorter)
+        For Each Child As TelroVik.Configuration.OptionSet In OS.GetSortedChildren(_Sorter)
             ' The root is always shown. A child is shown only if it has options, unless empty sets
             ' are allowed, and only if any option is initialized, unless uninitialized sets are
             ' allowed.
-            If (_ShowEmpty OrElse os0.HasOptions(True)) AndAlso _
-                (_ShowUninitialized OrElse os0.AnyOptionsInitialized(True)) Then
-                tn.Nodes.Add(BuildNode(os0))
+            If (_ShowEmpty OrElse Child.HasOptions(True)) AndAlso _
+                (_ShowUninitialized OrElse Child.AnyOptionsInitialized(True)) Then
+                tn.Nodes.Add(BuildNode(Child))
             End If
-        Next os0
+        Next Child
         Return tn
     End Function
     Private Sub RefreshApplyEnabled()
@@ -330,10 +330,10 @@ Partial Public Class OptionDialog
         ' Renumber the remaining children 1..n so no gap is left: 1, 2, 3 with 2 removed become 1,
         ' 2.
         Dim i As Integer = 1
-        For Each os0 As TelroVik.Configuration.OptionSet In pa.GetSortedChildren(_Sorter)
-            os0.OrderIndex = i
+        For Each Child As TelroVik.Configuration.OptionSet In pa.GetSortedChildren(_Sorter)
+            Child.OrderIndex = i
             i += 1
-        Next os0
+        Next Child
 
         trvOptionSets.Nodes.Remove(tn)
         SelectNode(parent)
