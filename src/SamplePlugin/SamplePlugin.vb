@@ -77,9 +77,8 @@ Friend Class SamplePlugin
 
         ' The option type is taken from the default value, so the option is registered as Boolean.
         ' The DirectCast in HandleMessage_OptionValueChanged depends on that.
-        Dim EchoPacketsValue As Object = EchoPacketsOptionDefault, EchoPacketsType As Type = EchoPacketsValue.GetType
         Dim RegisterEchoOption As RegisterOptionMessage = _
-            New RegisterOptionMessage(EchoPacketsOptionName, EchoPacketsType, EchoPacketsValue, EchoPacketsOptionDescription)
+            New RegisterOptionMessage(EchoPacketsOptionName, EchoPacketsOptionDefault.GetType, EchoPacketsOptionDefault, EchoPacketsOptionDescription)
         RaiseEvent SendMessage(Me, New SendMessageEventArgs(RegisterEchoOption))
 
         Dim Packet As RawBLPacket = _

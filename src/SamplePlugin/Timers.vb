@@ -107,7 +107,7 @@ Public Class Timers
                             Dim Offset As Integer = Integer.Parse(AsCommand.Arguments(4))
                             ' Example: "create 1 3 1000 500" sets the first expiry 500 ms from
                             ' now. A negative offset gives a time in the past.
-                            FirstTime = DateTime.Now + TimeSpan.FromMilliseconds(CDbl(Offset))
+                            FirstTime = DateTime.Now + TimeSpan.FromMilliseconds(Offset)
                         Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                             Me.SendToFrontEnd("Invalid offset value: " + AsCommand.Arguments(4))
                             Exit Sub
