@@ -39,10 +39,10 @@ Public Class LogModule
             Me.RegisterPacket(New CommandPacketFilter(Program.FrontEnd, Program.BlackLightning, "dev", _
                                                       New String() {"log"}))
         ElseIf TypeOf Message Is OptionValueChangedMessage Then
-            Dim Typed_Message As OptionValueChangedMessage = TryCast(Message, OptionValueChangedMessage)
+            Dim ChangedMessage As OptionValueChangedMessage = TryCast(Message, OptionValueChangedMessage)
             ' Only the option with an empty name changes the folder. TryCast gives Nothing for a
             ' value that is not a String.
-            If Typed_Message.Name = "" Then : _RootPath = TryCast(Typed_Message.NewValue, String) : End If
+            If ChangedMessage.Name = "" Then : _RootPath = TryCast(ChangedMessage.NewValue, String) : End If
         End If
     End Sub
 #End Region
@@ -63,8 +63,8 @@ Public Class LogModule
         ' combat". A missing or unknown sub-command is ignored without a reply.
         If Packet.Arguments.Length < 2 Then Exit Sub
         Dim DoIncoming As Boolean = False, DoOutgoing As Boolean = False, Close As Boolean = False, List As Boolean = False
-        Dim Sub_Command As String = Packet.Arguments(1).ToLower(), Name As String = Nothing
-        Select Case Sub_Command
+        Dim SubCommand As String = Packet.Arguments(1).ToLower(), Name As String = Nothing
+        Select Case SubCommand
             Case "in" : DoIncoming = True
             Case "out" : DoOutgoing = True
             Case "both" : DoIncoming = True : DoOutgoing = True
